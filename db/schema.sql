@@ -1,0 +1,145 @@
+-- DLL_Inventory's tables on MariaDB (database tcma, utf8mb4), with the lookup rows the jobs read.
+
+CREATE TABLE location (
+  location_id INT PRIMARY KEY,
+  location_name VARCHAR(100) NOT NULL
+);
+INSERT INTO location (location_id, location_name) VALUES (1, '總店'), (2, '分店');
+
+CREATE TABLE inv_status (
+  invStatus_type VARCHAR(20) NOT NULL,
+  invStatus_id INT NOT NULL,
+  invStatus_name_tc VARCHAR(50) NOT NULL,
+  invStatus_name_sc VARCHAR(50) NOT NULL,
+  invStatus_name_en VARCHAR(50) NOT NULL,
+  PRIMARY KEY (invStatus_type, invStatus_id)
+);
+INSERT INTO inv_status
+SELECT t.type, s.id, s.tc, s.sc, s.en FROM
+  (SELECT 'po' AS type UNION SELECT 'stkIn' UNION SELECT 'stkAdj' UNION SELECT 'stkShift' UNION SELECT 'stkTake') t,
+  (SELECT 2 AS id, '待處理' AS tc, '待处理' AS sc, 'Pending' AS en
+   UNION SELECT 3, '已確認', '已确认', 'Confirmed'
+   UNION SELECT 8, '已完成', '已完成', 'Completed'
+   UNION SELECT 9, '已取消', '已取消', 'Voided') s;
+
+CREATE TABLE herb (
+  herb_id VARCHAR(20) PRIMARY KEY,
+  herb_name_tc VARCHAR(100) NOT NULL DEFAULT '',
+  herb_name_sc VARCHAR(100) NOT NULL DEFAULT '',
+  herb_name_en_lt VARCHAR(100) NOT NULL DEFAULT '',
+  herb_name_en_py VARCHAR(100) NOT NULL DEFAULT '',
+  herb_pinyin VARCHAR(100) NOT NULL DEFAULT '',
+  herb_stk_no VARCHAR(30) NOT NULL DEFAULT '',
+  herb_barcode VARCHAR(50) NOT NULL DEFAULT '',
+  herb_brand_tc VARCHAR(50) NOT NULL DEFAULT '',
+  herb_brand_sc VARCHAR(50) NOT NULL DEFAULT '',
+  herb_brand_en VARCHAR(50) NOT NULL DEFAULT '',
+  herb_type INT NOT NULL DEFAULT 1,
+  herb_combo INT NOT NULL DEFAULT 0,
+  herb_pres_unit_tc VARCHAR(20) NOT NULL DEFAULT '',
+  herb_pres_unit_sc VARCHAR(20) NOT NULL DEFAULT '',
+  herb_pres_unit_en VARCHAR(20) NOT NULL DEFAULT '',
+  herb_stk_unit_tc VARCHAR(20) NOT NULL DEFAULT '',
+  herb_stk_unit_sc VARCHAR(20) NOT NULL DEFAULT '',
+  herb_stk_unit_en VARCHAR(20) NOT NULL DEFAULT '',
+  herb_weight DECIMAL(12,2) NOT NULL DEFAULT 1,
+  herb_ratio DECIMAL(12,2) NOT NULL DEFAULT 1,
+  herb_min_stk DECIMAL(12,2) NOT NULL DEFAULT 0,
+  herb_max_stk DECIMAL(12,2) NOT NULL DEFAULT 0,
+  herb_last_cost DECIMAL(12,2) NOT NULL DEFAULT 0,
+  herb_cost DECIMAL(12,2) NOT NULL DEFAULT 0,
+  herb_status INT NOT NULL DEFAULT 1
+);
+
+-- Each location's stock of each herb.
+CREATE TABLE current_stock (
+  location_id INT NOT NULL,
+  herb_id VARCHAR(20) NOT NULL,
+  currentStk_herb_stk DECIMAL(12,2) NOT NULL DEFAULT 0,
+  PRIMARY KEY (location_id, herb_id)
+);
+
+-- A herb's cost in one month.
+CREATE TABLE herb_cost (
+  herb_id VARCHAR(20) NOT NULL,
+  herbCost_year INT NOT NULL,
+  herbCost_month INT NOT NULL,
+  herb_cost DECIMAL(12,2) NOT NULL DEFAULT 0,
+  PRIMARY KEY (herb_id, herbCost_year, herbCost_month)
+);
+
+CREATE TABLE general_setting (
+  genSet_name VARCHAR(60) PRIMARY KEY,
+  genSet_val VARCHAR(100) NOT NULL DEFAULT ''
+);
+INSERT INTO general_setting (genSet_name, genSet_val) VALUES
+  ('inv_autocal_granule_minstk', '100'), ('inv_autocal_herbal_minstk', '100'),
+  ('inv_autocal_granule_month', '30'), ('inv_autocal_herbal_month', '30'),
+  ('inv_suggest_qty_granule_avg_month', '3'), ('inv_suggest_qty_herbal_avg_month', '3');
+
+-- Dispensing, as the usage history reads it.
+CREATE TABLE registration (
+  reg_id VARCHAR(20) PRIMARY KEY,
+  reg_start_time DATETIME NOT NULL
+);
+
+CREATE TABLE dispense (
+  dispense_id VARCHAR(20) NOT NULL,
+  dispense_no INT NOT NULL DEFAULT 1,
+  reg_id VARCHAR(20) NOT NULL,
+  dispense_location_id INT NOT NULL,
+  PRIMARY KEY (dispense_id, dispense_no)
+);
+
+CREATE TABLE dispense_detail (
+  dispense_id VARCHAR(20) NOT NULL,
+  dispense_no INT NOT NULL DEFAULT 1,
+  herb_id VARCHAR(20) NOT NULL,
+  dispenseDtl_pres_qty DECIMAL(12,2) NOT NULL DEFAULT 0,
+  dispenseDtl_dispense_qty DECIMAL(12,2) NOT NULL DEFAULT 0,
+  dispenseDtl_unit_tc VARCHAR(20) NOT NULL DEFAULT '',
+  dispenseDtl_unit_sc VARCHAR(20) NOT NULL DEFAULT '',
+  dispenseDtl_unit_en VARCHAR(20) NOT NULL DEFAULT '',
+  dispenseDtl_status_tc VARCHAR(20) NOT NULL DEFAULT ''
+);
+
+-- The five record tables.
+CREATE TABLE purchase_order (
+  po_id VARCHAR(30) PRIMARY KEY,
+  po_dt DATETIME NOT NULL,
+  invStatus_id INT NOT NULL DEFAULT 2,
+  location_id INT NOT NULL,
+  po_progress_status TINYINT(1) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE stock_in (
+  stkIn_id VARCHAR(30) PRIMARY KEY,
+  stkIn_dt DATETIME NOT NULL,
+  invStatus_id INT NOT NULL DEFAULT 2,
+  location_id INT NOT NULL,
+  stkIn_progress_status TINYINT(1) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE stock_adjust (
+  stkAdj_id VARCHAR(30) PRIMARY KEY,
+  stkAdj_dt DATETIME NOT NULL,
+  invStatus_id INT NOT NULL DEFAULT 2,
+  location_id INT NOT NULL,
+  stkAdj_progress_status TINYINT(1) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE stock_shift (
+  stkShift_id VARCHAR(30) PRIMARY KEY,
+  stkShift_dt DATETIME NOT NULL,
+  invStatus_id INT NOT NULL DEFAULT 2,
+  location_id INT NOT NULL,
+  stkShift_progress_status TINYINT(1) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE stock_take (
+  stkTake_id VARCHAR(30) PRIMARY KEY,
+  stkTake_dt DATETIME NOT NULL,
+  invStatus_id INT NOT NULL DEFAULT 2,
+  location_id INT NOT NULL,
+  stkTake_progress_status TINYINT(1) NOT NULL DEFAULT 0
+);
