@@ -9,25 +9,24 @@ Imports MySqlConnector
 Public Module TestDb
 
     Public Sub Exec(ByVal psSQL As String, ByVal ParamArray pValues() As Object)
-        Using conn As New MySqlConnection(Environment.GetEnvironmentVariable("TCMA_DB"))
-            conn.Open()
-            Using c As New MySqlCommand(psSQL, conn)
-                For i As Integer = 0 To pValues.Length - 1
-                    c.Parameters.AddWithValue("@p" & i, pValues(i))
-                Next
-                c.ExecuteNonQuery()
-            End Using
-        End Using
+        Run(psSQL, pValues, Function(c) c.ExecuteNonQuery())
     End Sub
 
     Public Function Scalar(ByVal psSQL As String, ByVal ParamArray pValues() As Object) As Object
+        Return Run(psSQL, pValues, Function(c) c.ExecuteScalar())
+    End Function
+
+    ''' <summary>
+    ''' Runs the SQL with its values bound as @p0, @p1...
+    ''' </summary>
+    Private Function Run(ByVal psSQL As String, ByVal pValues() As Object, ByVal pAction As Func(Of MySqlCommand, Object)) As Object
         Using conn As New MySqlConnection(Environment.GetEnvironmentVariable("TCMA_DB"))
             conn.Open()
             Using c As New MySqlCommand(psSQL, conn)
                 For i As Integer = 0 To pValues.Length - 1
                     c.Parameters.AddWithValue("@p" & i, pValues(i))
                 Next
-                Return c.ExecuteScalar()
+                Return pAction(c)
             End Using
         End Using
     End Function
