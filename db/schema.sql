@@ -125,7 +125,51 @@ CREATE TABLE stock_adjust (
   stkAdj_dt DATETIME NOT NULL,
   invStatus_id INT NOT NULL DEFAULT 2,
   location_id INT NOT NULL,
-  stkAdj_progress_status TINYINT(1) NOT NULL DEFAULT 0
+  stkAdj_progress_status TINYINT(1) NOT NULL DEFAULT 0,
+  stkAdj_staff_id VARCHAR(30) NOT NULL DEFAULT '',
+  stkAdj_staff_name_tc VARCHAR(100) NOT NULL DEFAULT '',
+  stkAdj_staff_name_sc VARCHAR(100) NOT NULL DEFAULT '',
+  stkAdj_staff_name_en VARCHAR(100) NOT NULL DEFAULT '',
+  stkAdj_confirm_staff_tc VARCHAR(100),
+  stkAdj_confirm_staff_sc VARCHAR(100),
+  stkAdj_confirm_staff_en VARCHAR(100),
+  stkAdj_confirm_dt DATETIME,
+  stkAdj_remark TEXT,
+  stkAdj_create_staff VARCHAR(100) NOT NULL DEFAULT '',
+  stkAdj_void_staff VARCHAR(100)
+);
+
+-- The lines of an adjustment: the herb as it was, this location's stock then, the adjustment
+-- entered, the confirmed adjustment and the stock after it, each with its unit, and the reason.
+CREATE TABLE stock_adjust_detail (
+  stkAdjDtl_id INT AUTO_INCREMENT PRIMARY KEY,
+  stkAdj_id VARCHAR(30) NOT NULL,
+  herb_id VARCHAR(20) NOT NULL,
+  stkAdjDtl_herb_name_tc VARCHAR(100) NOT NULL DEFAULT '',
+  stkAdjDtl_herb_name_sc VARCHAR(100) NOT NULL DEFAULT '',
+  stkAdjDtl_herb_name_en_lt VARCHAR(100) NOT NULL DEFAULT '',
+  stkAdjDtl_herb_name_en_py VARCHAR(100) NOT NULL DEFAULT '',
+  stkAdjDtl_herb_brand_tc VARCHAR(50) NOT NULL DEFAULT '',
+  stkAdjDtl_herb_brand_sc VARCHAR(50) NOT NULL DEFAULT '',
+  stkAdjDtl_herb_brand_en VARCHAR(50) NOT NULL DEFAULT '',
+  stkAdjDtl_current_stk DECIMAL(12,2) NOT NULL DEFAULT 0,
+  stkAdjDtl_current_stk_unit_tc VARCHAR(20) NOT NULL DEFAULT '',
+  stkAdjDtl_current_stk_unit_sc VARCHAR(20) NOT NULL DEFAULT '',
+  stkAdjDtl_current_stk_unit_en VARCHAR(20) NOT NULL DEFAULT '',
+  stkAdjDtl_herb_qty DECIMAL(12,2) NOT NULL DEFAULT 0,
+  stkAdjDtl_herb_unit_tc VARCHAR(20) NOT NULL DEFAULT '',
+  stkAdjDtl_herb_unit_sc VARCHAR(20) NOT NULL DEFAULT '',
+  stkAdjDtl_herb_unit_en VARCHAR(20) NOT NULL DEFAULT '',
+  stkAdjDtl_confirm_qty DECIMAL(12,2) NOT NULL DEFAULT 0,
+  stkAdjDtl_confirm_unit_tc VARCHAR(20) NOT NULL DEFAULT '',
+  stkAdjDtl_confirm_unit_sc VARCHAR(20) NOT NULL DEFAULT '',
+  stkAdjDtl_confirm_unit_en VARCHAR(20) NOT NULL DEFAULT '',
+  stkAdjDtl_adj_qty DECIMAL(12,2) NOT NULL DEFAULT 0,
+  stkAdjDtl_adj_unit_tc VARCHAR(20) NOT NULL DEFAULT '',
+  stkAdjDtl_adj_unit_sc VARCHAR(20) NOT NULL DEFAULT '',
+  stkAdjDtl_adj_unit_en VARCHAR(20) NOT NULL DEFAULT '',
+  stkAdjDtl_reason VARCHAR(200),
+  stkAdjDtl_update_staff VARCHAR(100) NOT NULL DEFAULT ''
 );
 
 CREATE TABLE stock_shift (
