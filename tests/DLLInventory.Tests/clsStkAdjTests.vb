@@ -27,18 +27,24 @@ Public Class clsStkAdjTests
     End Sub
 
     ''' <summary>
-    ''' The adjustment form: the list loaded, the lines of psID (or none) in the edit grid.
+    ''' The adjustment form: the list loaded, the lines of psID (or none) in the edit grid, whose view is pdv.
     ''' </summary>
-    Private Function Opened(ByVal grd As DataGridView, Optional ByVal psID As String = "", Optional ByVal pbConfirm As Boolean = False) As clsStkAdj
+    Private Function Opened(ByRef pdv As DataView, Optional ByVal psID As String = "", Optional ByVal pbConfirm As Boolean = False) As clsStkAdj
         Dim adj As New clsStkAdj("tc", 0) With {.ConfirmMode = pbConfirm}
+        Dim grd As New DataGridView
         adj.refreshStkAdj(New DataGridView)
         adj.fetchStkAdjDtl(psID, grd, "py")
+        pdv = CType(grd.DataSource, DataView)
         Return adj
     End Function
 
     Private Function Lines(ByVal psID As String) As String()
         Return (New DLL_Connection.clsDB("SELECT CONCAT(herb_id, ' ', stkAdjDtl_confirm_qty, ' ', IFNULL(stkAdjDtl_reason, '')) AS l FROM stock_adjust_detail" &
                                          " WHERE stkAdj_id = '" & psID.Replace("'", "''") & "' ORDER BY herb_id")).DataTable.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray()
+    End Function
+
+    Private Function HerbIDs(ByVal pdv As DataView) As String()
+        Return pdv.Cast(Of DataRowView).Select(Function(r) CStr(r("herb_id"))).ToArray()
     End Function
 
     Private Sub NoNewErrors()
@@ -83,7 +89,7 @@ Public Class clsStkAdjTests
         Dim grd As New DataGridView
         adj.refreshStkAdjDtl(grd, "A'1", "lt")
         Dim dv As DataView = CType(grd.DataSource, DataView)
-        Assert.Equal({"H001", "H002"}, dv.Cast(Of DataRowView).Select(Function(r) CStr(r("herb_id"))).ToArray())
+        Assert.Equal({"H001", "H002"}, HerbIDs(dv))
         Assert.Equal("stkAdjDtl_herb_name_en_lt", grd.Columns(3).DataPropertyName)
         Assert.Equal(47D, CDec(dv(0)("stkAdjDtl_adj_qty")))
         Assert.Equal("破損", dv(0)("stkAdjDtl_reason"))
@@ -93,9 +99,8 @@ Public Class clsStkAdjTests
     <Fact>
     Public Sub A3_EditLines_AddTakesStockAndUnits_RemoveDrops()
         SavedAdj()
-        Dim grd As New DataGridView
-        Dim adj As clsStkAdj = Opened(grd, "A'1")
-        Dim dv As DataView = CType(grd.DataSource, DataView)
+        Dim dv As DataView = Nothing
+        Dim adj As clsStkAdj = Opened(dv, "A'1")
         Assert.Equal(2, dv.Count)
         adj.addHerb(mInv.drSelectHerb("H003"), dv)
         Assert.Equal(3, dv.Count)
@@ -103,7 +108,7 @@ Public Class clsStkAdjTests
         Assert.Equal("H003 甘草 20 1 1 21 克", String.Join(" ", {r("herb_id"), r("stkAdjDtl_herb_name_tc"), r("stkAdjDtl_current_stk"), r("stkAdjDtl_herb_qty"),
                      r("stkAdjDtl_confirm_qty"), r("stkAdjDtl_adj_qty"), r("stkAdjDtl_adj_unit_tc")}.Select(Function(o) If(TypeOf o Is Decimal, CDec(o).ToString("0.##"), CStr(o)))))
         adj.removeHerb(0)
-        Assert.Equal({"H002", "H003"}, dv.Cast(Of DataRowView).Select(Function(x) CStr(x("herb_id"))).ToArray())
+        Assert.Equal({"H002", "H003"}, HerbIDs(dv))
 
         Dim dvNew As DataView = adj.dvStkAdjHerb()
         Assert.Equal(0, dvNew.Count)
@@ -114,9 +119,8 @@ Public Class clsStkAdjTests
 
     <Fact>
     Public Sub A4_InsertThenConfirm_TheConfirmedQtyReachesStock()
-        Dim grd As New DataGridView
-        Dim adj As clsStkAdj = Opened(grd)
-        Dim dv As DataView = CType(grd.DataSource, DataView)
+        Dim dv As DataView = Nothing
+        Dim adj As clsStkAdj = Opened(dv)
         adj.addHerb(mInv.drSelectHerb("H001"), dv)
         dv(0)("stkAdjDtl_reason") = "it's broken"
         Dim txtID As New TextBox With {.ReadOnly = True}
@@ -131,13 +135,11 @@ Public Class clsStkAdjTests
         Assert.Equal(50D, Stock("H001"))
 
         ' Confirmed later by another staff: 4 less than counted, so 50 - 4 = 46
-        grd = New DataGridView
-        adj = Opened(grd, sID, True)
-        dv = CType(grd.DataSource, DataView)
+        adj = Opened(dv, sID, True)
         dv(0)("stkAdjDtl_confirm_qty") = -4
         dv(0)("stkAdjDtl_adj_qty") = 46
         Assert.True(adj.bUpdateStkAdj(sID, "O'Neil's count", "8", "S2", "wong", "黃小明", "黄小明", "Wong"))
-        Assert.True(mInv.bUpdateStock(CType(grd.DataSource, DataView), "stkAdjDtl_confirm_qty"))
+        Assert.True(mInv.bUpdateStock(dv, "stkAdjDtl_confirm_qty"))
         Assert.Equal(46D, Stock("H001"))
         Assert.Equal("8 S1 陳大文 黃小明 1", CStr(Scalar("SELECT CONCAT_WS(' ', invStatus_id, stkAdj_staff_id, stkAdj_staff_name_tc, stkAdj_confirm_staff_tc," &
                                                           " stkAdj_confirm_dt >= stkAdj_dt) FROM stock_adjust")))
@@ -163,20 +165,19 @@ Public Class clsStkAdjTests
     <Fact>
     Public Sub AddHerb_RefusesADuplicateHerb()
         SavedAdj()
-        Dim grd As New DataGridView
-        Dim adj As clsStkAdj = Opened(grd, "A'1")
+        Dim dv As DataView = Nothing
+        Dim adj As clsStkAdj = Opened(dv, "A'1")
         Using boxes As New MsgBoxes
-            adj.addHerb(mInv.drSelectHerb("H001"), CType(grd.DataSource, DataView))
+            adj.addHerb(mInv.drSelectHerb("H001"), dv)
             Assert.Equal({"不可重複加入藥物"}, boxes.Texts)
         End Using
-        Assert.Equal(2, CType(grd.DataSource, DataView).Count)
+        Assert.Equal(2, dv.Count)
     End Sub
 
     <Fact>
     Public Sub Save_RefusesAMissingReasonAndANegativeAdjustedQty()
-        Dim grd As New DataGridView
-        Dim adj As clsStkAdj = Opened(grd)
-        Dim dv As DataView = CType(grd.DataSource, DataView)
+        Dim dv As DataView = Nothing
+        Dim adj As clsStkAdj = Opened(dv)
         adj.addHerb(mInv.drSelectHerb("H003"), dv)
         Dim txtID As New TextBox With {.Text = "A9"}
         Using boxes As New MsgBoxes
@@ -192,9 +193,8 @@ Public Class clsStkAdjTests
     <Fact>
     Public Sub RemoveHerb_InConfirmModeOnlyANewLine()
         SavedAdj()
-        Dim grd As New DataGridView
-        Dim adj As clsStkAdj = Opened(grd, "A'1", True)
-        Dim dv As DataView = CType(grd.DataSource, DataView)
+        Dim dv As DataView = Nothing
+        Dim adj As clsStkAdj = Opened(dv, "A'1", True)
         adj.addHerb(mInv.drSelectHerb("H003"), dv)
         Assert.Equal(0D, CDec(dv(2)("stkAdjDtl_herb_qty")))
         Using boxes As New MsgBoxes
@@ -202,16 +202,16 @@ Public Class clsStkAdjTests
             Assert.Equal({"不可刪除藥物"}, boxes.Texts)
         End Using
         adj.removeHerb(2)
-        Assert.Equal({"H001", "H002"}, dv.Cast(Of DataRowView).Select(Function(x) CStr(x("herb_id"))).ToArray())
+        Assert.Equal({"H001", "H002"}, HerbIDs(dv))
     End Sub
 
     <Fact>
     Public Sub Update_RefusesACompletedAdjustment()
         SavedAdj("A1")
         Exec("UPDATE stock_adjust SET invStatus_id = 8")
-        Dim grd As New DataGridView
-        Dim adj As clsStkAdj = Opened(grd, "A1")
-        CType(grd.DataSource, DataView)(0)("stkAdjDtl_reason") = "改"
+        Dim dv As DataView = Nothing
+        Dim adj As clsStkAdj = Opened(dv, "A1")
+        dv(0)("stkAdjDtl_reason") = "改"
         Using boxes As New MsgBoxes
             Assert.False(adj.bUpdateStkAdj("A1", "", "8", "S2", "wong", "黃小明", "黄小明", "Wong"))
             Assert.Equal({"此調整已經覆核完成, 不可修改"}, boxes.Texts)
@@ -222,9 +222,8 @@ Public Class clsStkAdjTests
     <Fact>
     Public Sub Update_WritesAddedChangedAndRemovedLines()
         SavedAdj("A1")
-        Dim grd As New DataGridView
-        Dim adj As clsStkAdj = Opened(grd, "A1")
-        Dim dv As DataView = CType(grd.DataSource, DataView)
+        Dim dv As DataView = Nothing
+        Dim adj As clsStkAdj = Opened(dv, "A1")
         dv(0)("stkAdjDtl_reason") = "蟲蛀"
         adj.removeHerb(1)
         adj.addHerb(mInv.drSelectHerb("H003"), dv)
