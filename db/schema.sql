@@ -48,7 +48,16 @@ CREATE TABLE herb (
   herb_max_stk DECIMAL(12,2) NOT NULL DEFAULT 0,
   herb_last_cost DECIMAL(12,2) NOT NULL DEFAULT 0,
   herb_cost DECIMAL(12,2) NOT NULL DEFAULT 0,
-  herb_status INT NOT NULL DEFAULT 1
+  herb_status INT NOT NULL DEFAULT 1,
+  func_id INT NOT NULL DEFAULT 0
+);
+
+-- The herb functions a herb's func_id names (the stock-take sheet's function filter).
+CREATE TABLE herb_function (
+  func_id INT PRIMARY KEY,
+  func_name_tc VARCHAR(50) NOT NULL DEFAULT '',
+  func_name_sc VARCHAR(50) NOT NULL DEFAULT '',
+  func_name_en VARCHAR(50) NOT NULL DEFAULT ''
 );
 
 -- Each location's stock of each herb.
@@ -141,5 +150,25 @@ CREATE TABLE stock_take (
   stkTake_dt DATETIME NOT NULL,
   invStatus_id INT NOT NULL DEFAULT 2,
   location_id INT NOT NULL,
-  stkTake_progress_status TINYINT(1) NOT NULL DEFAULT 0
+  stkTake_progress_status TINYINT(1) NOT NULL DEFAULT 0,
+  stkTake_staff_id VARCHAR(30) NOT NULL DEFAULT '',
+  stkTake_staff_name_tc VARCHAR(100) NOT NULL DEFAULT '',
+  stkTake_staff_name_sc VARCHAR(100) NOT NULL DEFAULT '',
+  stkTake_staff_name_en VARCHAR(100) NOT NULL DEFAULT '',
+  stkTake_confirm_staff_tc VARCHAR(100) NOT NULL DEFAULT '',
+  stkTake_confirm_staff_sc VARCHAR(100) NOT NULL DEFAULT '',
+  stkTake_confirm_staff_en VARCHAR(100) NOT NULL DEFAULT '',
+  stkTake_confirm_dt DATETIME NULL,
+  stkTake_remark VARCHAR(255) NOT NULL DEFAULT ''
+);
+
+-- A stock take's lines: the stock when the sheet was made, the count and the confirmed count
+-- (NULL until a reviewer sets one: the count stands for it).
+CREATE TABLE stock_take_detail (
+  stkTakeDtl_id INT AUTO_INCREMENT PRIMARY KEY,
+  stkTake_id VARCHAR(30) NOT NULL,
+  herb_id VARCHAR(20) NOT NULL,
+  stkTakeDtl_current_stk DECIMAL(12,2) NOT NULL DEFAULT 0,
+  stkTakeDtl_herb_qty DECIMAL(12,2) NOT NULL DEFAULT 0,
+  stkTakeDtl_confirm_qty DECIMAL(12,2) NULL
 );
