@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 ''' <summary>
 ''' The count sheet's pager. The grid's view numbers its rows 1..n in column ID; each page is
 ''' shown by adding "(ID >= a AND ID <= b)" to the view's RowFilter after its other conditions.

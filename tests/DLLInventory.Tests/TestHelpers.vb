@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports MySqlConnector
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
