@@ -975,7 +975,7 @@ Public Class clsStkIn
 
                                     If bIsPO Then
                                         .Item("stkInDtl_batch_no") = ""
-                                        .Item("stkInDtl_expiry_date") = If(psInputValue(getDynBarValue("expiry_date")) <> "", DateTime.ParseExact(psInputValue(getDynBarValue("expiry_date")), getDynBarValue("expiry_date_format"), thiscultureinfo).ToString("yyyy/MM/dd"), DBNull.Value)
+                                        .Item("stkInDtl_expiry_date") = DBNull.Value
                                         .Item("stkInDtl_weight") = DBNull.Value
                                         .Item("stkInDtl_ratio") = DBNull.Value
                                         .Item("stkInDtl_bottle_id") = ""
