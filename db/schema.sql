@@ -112,12 +112,66 @@ CREATE TABLE purchase_order (
   po_progress_status TINYINT(1) NOT NULL DEFAULT 0
 );
 
+-- A stock-in comes from a purchase order (po_id), from a stock shift (stkShift_id, with the
+-- shift's location as clsStkShift hands it on) or from neither.
 CREATE TABLE stock_in (
   stkIn_id VARCHAR(30) PRIMARY KEY,
   stkIn_dt DATETIME NOT NULL,
   invStatus_id INT NOT NULL DEFAULT 2,
   location_id INT NOT NULL,
-  stkIn_progress_status TINYINT(1) NOT NULL DEFAULT 0
+  stkIn_progress_status TINYINT(1) NOT NULL DEFAULT 0,
+  stkIn_staff_id VARCHAR(30) NOT NULL DEFAULT '',
+  stkIn_staff_name_tc VARCHAR(50) NOT NULL DEFAULT '',
+  stkIn_staff_name_sc VARCHAR(50) NOT NULL DEFAULT '',
+  stkIn_staff_name_en VARCHAR(50) NOT NULL DEFAULT '',
+  stkIn_confirm_staff_tc VARCHAR(50) NOT NULL DEFAULT '',
+  stkIn_confirm_staff_sc VARCHAR(50) NOT NULL DEFAULT '',
+  stkIn_confirm_staff_en VARCHAR(50) NOT NULL DEFAULT '',
+  stkIn_confirm_dt DATETIME,
+  stkIn_remark VARCHAR(255) NOT NULL DEFAULT '',
+  po_id VARCHAR(30),
+  stkShift_id VARCHAR(30),
+  stkShift_location_id INT,
+  stkShift_location_name VARCHAR(100)
+);
+
+-- The lines of a stock-in; stkInDtl_po_qty is the ordered (or shifted) quantity, NULL on lines
+-- that have none.
+CREATE TABLE stock_in_detail (
+  stkInDtl_id INT AUTO_INCREMENT PRIMARY KEY,
+  stkIn_id VARCHAR(30) NOT NULL,
+  herb_id VARCHAR(20) NOT NULL,
+  stkInDtl_herb_name_tc VARCHAR(100),
+  stkInDtl_herb_name_sc VARCHAR(100),
+  stkInDtl_herb_name_en_lt VARCHAR(100),
+  stkInDtl_herb_name_en_py VARCHAR(100),
+  stkInDtl_herb_brand_tc VARCHAR(50),
+  stkInDtl_herb_brand_sc VARCHAR(50),
+  stkInDtl_herb_brand_en VARCHAR(50),
+  stkInDtl_po_qty DECIMAL(12,2),
+  stkInDtl_po_unit_tc VARCHAR(20),
+  stkInDtl_po_unit_sc VARCHAR(20),
+  stkInDtl_po_unit_en VARCHAR(20),
+  stkInDtl_herb_qty DECIMAL(12,2) NOT NULL DEFAULT 0,
+  stkInDtl_herb_unit_tc VARCHAR(20),
+  stkInDtl_herb_unit_sc VARCHAR(20),
+  stkInDtl_herb_unit_en VARCHAR(20),
+  stkInDtl_confirm_qty DECIMAL(12,2) NOT NULL DEFAULT 0,
+  stkInDtl_confirm_unit_tc VARCHAR(20),
+  stkInDtl_confirm_unit_sc VARCHAR(20),
+  stkInDtl_confirm_unit_en VARCHAR(20),
+  stkInDtl_current_stk DECIMAL(12,2),
+  stkInDtl_cost DECIMAL(12,2),
+  stkInDtl_sub_cost DECIMAL(12,2),
+  stkInDtl_batch_no VARCHAR(50),
+  stkInDtl_expiry_date DATE,
+  stkInDtl_weight DECIMAL(12,2),
+  stkInDtl_ratio DECIMAL(12,2),
+  stkInDtl_bottle_id VARCHAR(50),
+  stkInDtl_country VARCHAR(50),
+  stkInDtl_version VARCHAR(50),
+  stkInDtl_barcode VARCHAR(100),
+  KEY (stkIn_id)
 );
 
 CREATE TABLE stock_adjust (
