@@ -4,14 +4,14 @@
 Partial Public Class clsSQL
 
     ''' <summary>
-    ''' This location's stock takes with their status and location names.
+    ''' Every location's stock takes with their status and location names.
     ''' </summary>
     Public Function fetchStkTake() As MySqlCommand
         Return cmd("SELECT stock_take.*, inv_status.invStatus_name_tc AS invStatus_name, inv_status.invStatus_name_tc, inv_status.invStatus_name_sc, inv_status.invStatus_name_en," &
                    " location.location_name FROM stock_take" &
                    " JOIN inv_status ON inv_status.invStatus_type = 'stkTake' AND inv_status.invStatus_id = stock_take.invStatus_id" &
                    " LEFT JOIN location ON location.location_id = stock_take.location_id" &
-                   " WHERE stock_take.location_id = @loc ORDER BY stock_take.stkTake_dt DESC, stock_take.stkTake_id", "@loc", sLocationID)
+                   " ORDER BY stock_take.stkTake_dt DESC, stock_take.stkTake_id")
     End Function
 
     ''' <summary>

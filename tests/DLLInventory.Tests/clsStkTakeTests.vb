@@ -88,14 +88,14 @@ Public Class clsStkTakeTests
         Dim grd As DataGridView = Grid()
         tk.refreshStkTake(grd)
         Dim dv As DataView = CType(grd.DataSource, DataView)
-        Assert.Equal({"ST2", "ST1"}, Ids(dv, "stkTake_id"))
-        Assert.Equal("Completed", dv(0)("invStatus_name_en"))
+        Assert.Equal({"OTHER", "ST2", "ST1"}, Ids(dv, "stkTake_id"))
+        Assert.Equal("Completed", dv(1)("invStatus_name_en"))
         Assert.Equal("first", tk.drSelectStkTake("ST1", dv)("stkTake_remark"))
         Assert.Equal(DBNull.Value, tk.drSelectStkTake("NONE", dv)("stkTake_id"))
 
         Exec("INSERT INTO stock_take (stkTake_id, stkTake_dt, location_id) VALUES ('ST3', '2026-05-04', 1)")
         tk.reloadStkTake()
-        Assert.Equal(3, dv.Count)
+        Assert.Equal(4, dv.Count)
         tk.filterStkTake(" 1 ", dv)
         Assert.Equal({"ST1"}, Ids(dv, "stkTake_id"))
         Dim txtID As New TextBox, txtRemark As New TextBox
