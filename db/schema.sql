@@ -235,12 +235,64 @@ CREATE TABLE stock_adjust_detail (
   stkAdjDtl_update_staff VARCHAR(100) NOT NULL DEFAULT ''
 );
 
+-- A stock shift leaves this location (location_id) for another (stkShift_location_id / _name).
 CREATE TABLE stock_shift (
   stkShift_id VARCHAR(30) PRIMARY KEY,
   stkShift_dt DATETIME NOT NULL,
   invStatus_id INT NOT NULL DEFAULT 2,
   location_id INT NOT NULL,
-  stkShift_progress_status TINYINT(1) NOT NULL DEFAULT 0
+  stkShift_progress_status TINYINT(1) NOT NULL DEFAULT 0,
+  stkShift_staff_id VARCHAR(30) NOT NULL DEFAULT '',
+  stkShift_staff_name_tc VARCHAR(100) NOT NULL DEFAULT '',
+  stkShift_staff_name_sc VARCHAR(100) NOT NULL DEFAULT '',
+  stkShift_staff_name_en VARCHAR(100) NOT NULL DEFAULT '',
+  stkShift_confirm_staff_tc VARCHAR(100) NOT NULL DEFAULT '',
+  stkShift_confirm_staff_sc VARCHAR(100) NOT NULL DEFAULT '',
+  stkShift_confirm_staff_en VARCHAR(100) NOT NULL DEFAULT '',
+  stkShift_confirm_dt DATETIME,
+  stkShift_remark VARCHAR(255) NOT NULL DEFAULT '',
+  stkShift_location_id INT,
+  stkShift_location_name VARCHAR(100) NOT NULL DEFAULT ''
+);
+
+-- The lines of a shift, in the herb's stock units: the stock when saved, the quantity to shift,
+-- the confirmed quantity and the stock left after it, with the scanned batch, expiry and so on.
+CREATE TABLE stock_shift_detail (
+  stkShiftDtl_id INT AUTO_INCREMENT PRIMARY KEY,
+  stkShift_id VARCHAR(30) NOT NULL,
+  herb_id VARCHAR(20) NOT NULL,
+  stkShiftDtl_herb_name_tc VARCHAR(100) NOT NULL DEFAULT '',
+  stkShiftDtl_herb_name_sc VARCHAR(100) NOT NULL DEFAULT '',
+  stkShiftDtl_herb_name_en_lt VARCHAR(100) NOT NULL DEFAULT '',
+  stkShiftDtl_herb_name_en_py VARCHAR(100) NOT NULL DEFAULT '',
+  stkShiftDtl_herb_brand_tc VARCHAR(50) NOT NULL DEFAULT '',
+  stkShiftDtl_herb_brand_sc VARCHAR(50) NOT NULL DEFAULT '',
+  stkShiftDtl_herb_brand_en VARCHAR(50) NOT NULL DEFAULT '',
+  stkShiftDtl_current_stk DECIMAL(12,2) NOT NULL DEFAULT 0,
+  stkShiftDtl_current_stk_unit_tc VARCHAR(20) NOT NULL DEFAULT '',
+  stkShiftDtl_current_stk_unit_sc VARCHAR(20) NOT NULL DEFAULT '',
+  stkShiftDtl_current_stk_unit_en VARCHAR(20) NOT NULL DEFAULT '',
+  stkShiftDtl_herb_qty DECIMAL(12,2) NOT NULL DEFAULT 0,
+  stkShiftDtl_herb_unit_tc VARCHAR(20) NOT NULL DEFAULT '',
+  stkShiftDtl_herb_unit_sc VARCHAR(20) NOT NULL DEFAULT '',
+  stkShiftDtl_herb_unit_en VARCHAR(20) NOT NULL DEFAULT '',
+  stkShiftDtl_confirm_qty DECIMAL(12,2) NOT NULL DEFAULT 0,
+  stkShiftDtl_confirm_unit_tc VARCHAR(20) NOT NULL DEFAULT '',
+  stkShiftDtl_confirm_unit_sc VARCHAR(20) NOT NULL DEFAULT '',
+  stkShiftDtl_confirm_unit_en VARCHAR(20) NOT NULL DEFAULT '',
+  stkShiftDtl_shift_qty DECIMAL(12,2) NOT NULL DEFAULT 0,
+  stkShiftDtl_shift_unit_tc VARCHAR(20) NOT NULL DEFAULT '',
+  stkShiftDtl_shift_unit_sc VARCHAR(20) NOT NULL DEFAULT '',
+  stkShiftDtl_shift_unit_en VARCHAR(20) NOT NULL DEFAULT '',
+  stkShiftDtl_batch_no VARCHAR(50),
+  stkShiftDtl_expiry_date DATE,
+  stkShiftDtl_weight DECIMAL(12,2),
+  stkShiftDtl_ratio DECIMAL(12,2),
+  stkShiftDtl_bottle_id VARCHAR(50),
+  stkShiftDtl_country VARCHAR(50),
+  stkShiftDtl_version VARCHAR(50),
+  stkShiftDtl_barcode VARCHAR(100),
+  KEY (stkShift_id)
 );
 
 CREATE TABLE stock_take (
