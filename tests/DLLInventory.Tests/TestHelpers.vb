@@ -55,6 +55,21 @@ Public Module TestDb
     End Function
 
     ''' <summary>
+    ''' The barcode field map of the scans the tests make: "herb,batch,yyyyMMdd expiry,weight,ratio,
+    ''' bottle,country,version", each field at its position in the split scan.
+    ''' </summary>
+    Public Function Barcodes() As DataTable
+        Dim dt As New DataTable
+        dt.Columns.Add("dynBar_name")
+        dt.Columns.Add("dynBar_val")
+        For Each s As String In {"batch_no", "expiry_date", "weight", "ratio", "bottle_id", "country", "version"}
+            dt.Rows.Add(s, dt.Rows.Count + 1)
+        Next
+        dt.Rows.Add("expiry_date_format", "yyyyMMdd")
+        Return dt
+    End Function
+
+    ''' <summary>
     ''' What the classes' Try blocks have logged so far.
     ''' </summary>
     Public Function ErrorLog() As String

@@ -66,17 +66,6 @@ Public Class clsStkInTests
         Return si
     End Function
 
-    Private Function Barcodes() As DataTable
-        Dim dt As New DataTable
-        dt.Columns.Add("dynBar_name")
-        dt.Columns.Add("dynBar_val")
-        For Each s As String In {"batch_no", "expiry_date", "weight", "ratio", "bottle_id", "country", "version"}
-            dt.Rows.Add(s, dt.Rows.Count + 1)
-        Next
-        dt.Rows.Add("expiry_date_format", "yyyyMMdd")
-        Return dt
-    End Function
-
     Private Sub Scan(ByVal si As clsStkIn, ByVal psHerb As String, ByVal psBatch As String, ByVal pdQty As Double, Optional ByVal pbPO As Boolean = False)
         Dim code As String = psHerb & "," & psBatch & ",20271231,500,2,BT7,CN,V3"
         si.addHerb(Herb(psHerb), si.StkInHerb, pdQty, Barcodes(), code.Split(","c), pbPO, code)

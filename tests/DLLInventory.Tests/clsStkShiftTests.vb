@@ -34,17 +34,6 @@ Public Class clsStkShiftTests
         Return sh
     End Function
 
-    Private Function Barcodes() As DataTable
-        Dim dt As New DataTable
-        dt.Columns.Add("dynBar_name")
-        dt.Columns.Add("dynBar_val")
-        For Each s As String In {"batch_no", "expiry_date", "weight", "ratio", "bottle_id", "country", "version"}
-            dt.Rows.Add(s, dt.Rows.Count + 1)
-        Next
-        dt.Rows.Add("expiry_date_format", "yyyyMMdd")
-        Return dt
-    End Function
-
     ''' <summary>
     ''' A scan of psHerb, batch psBatch expiring psExpiry, or with no batch a quantity entered by hand.
     ''' </summary>
