@@ -84,7 +84,8 @@ CREATE TABLE general_setting (
 INSERT INTO general_setting (genSet_name, genSet_val) VALUES
   ('inv_autocal_granule_minstk', '100'), ('inv_autocal_herbal_minstk', '100'),
   ('inv_autocal_granule_month', '30'), ('inv_autocal_herbal_month', '30'),
-  ('inv_suggest_qty_granule_avg_month', '3'), ('inv_suggest_qty_herbal_avg_month', '3');
+  ('inv_suggest_qty_granule_avg_month', '3'), ('inv_suggest_qty_herbal_avg_month', '3'),
+  ('inv_suggest_qty_granule_avg_addition', '0'), ('inv_suggest_qty_herbal_avg_addition', '0');
 
 -- Dispensing, as the usage history reads it.
 CREATE TABLE registration (
@@ -118,7 +119,46 @@ CREATE TABLE purchase_order (
   po_dt DATETIME NOT NULL,
   invStatus_id INT NOT NULL DEFAULT 2,
   location_id INT NOT NULL,
-  po_progress_status TINYINT(1) NOT NULL DEFAULT 0
+  po_progress_status TINYINT(1) NOT NULL DEFAULT 0,
+  po_staff_id VARCHAR(30) NOT NULL DEFAULT '',
+  po_staff_name_tc VARCHAR(100) NOT NULL DEFAULT '',
+  po_staff_name_sc VARCHAR(100) NOT NULL DEFAULT '',
+  po_staff_name_en VARCHAR(100) NOT NULL DEFAULT '',
+  po_confirm_staff_tc VARCHAR(100) NOT NULL DEFAULT '',
+  po_confirm_staff_sc VARCHAR(100) NOT NULL DEFAULT '',
+  po_confirm_staff_en VARCHAR(100) NOT NULL DEFAULT '',
+  po_confirm_dt DATETIME,
+  po_disc DECIMAL(12,2) NOT NULL DEFAULT 0,
+  po_remark VARCHAR(255) NOT NULL DEFAULT '',
+  po_total_cost DECIMAL(12,2) NOT NULL DEFAULT 0
+);
+
+-- The lines of an order: the herb as it was, the ordered and the confirmed quantity with their
+-- units, the cost and sub-cost, and this location's stock and the suggested quantity then.
+CREATE TABLE purchase_order_detail (
+  poDtl_id INT AUTO_INCREMENT PRIMARY KEY,
+  po_id VARCHAR(30) NOT NULL,
+  herb_id VARCHAR(20) NOT NULL,
+  poDtl_herb_name_tc VARCHAR(100) NOT NULL DEFAULT '',
+  poDtl_herb_name_sc VARCHAR(100) NOT NULL DEFAULT '',
+  poDtl_herb_name_en_lt VARCHAR(100) NOT NULL DEFAULT '',
+  poDtl_herb_name_en_py VARCHAR(100) NOT NULL DEFAULT '',
+  poDtl_herb_brand_tc VARCHAR(50) NOT NULL DEFAULT '',
+  poDtl_herb_brand_sc VARCHAR(50) NOT NULL DEFAULT '',
+  poDtl_herb_brand_en VARCHAR(50) NOT NULL DEFAULT '',
+  poDtl_herb_qty DECIMAL(12,2) NOT NULL DEFAULT 0,
+  poDtl_herb_unit_tc VARCHAR(20) NOT NULL DEFAULT '',
+  poDtl_herb_unit_sc VARCHAR(20) NOT NULL DEFAULT '',
+  poDtl_herb_unit_en VARCHAR(20) NOT NULL DEFAULT '',
+  poDtl_confirm_qty DECIMAL(12,2) NOT NULL DEFAULT 0,
+  poDtl_confirm_unit_tc VARCHAR(20) NOT NULL DEFAULT '',
+  poDtl_confirm_unit_sc VARCHAR(20) NOT NULL DEFAULT '',
+  poDtl_confirm_unit_en VARCHAR(20) NOT NULL DEFAULT '',
+  poDtl_cost DECIMAL(12,2) NOT NULL DEFAULT 0,
+  poDtl_sub_cost DECIMAL(12,2) NOT NULL DEFAULT 0,
+  poDtl_current_stk DECIMAL(12,2) NOT NULL DEFAULT 0,
+  poDtl_suggest_stk DECIMAL(12,2) NOT NULL DEFAULT 0,
+  KEY (po_id)
 );
 
 -- A stock-in comes from a purchase order (po_id), from a stock shift (stkShift_id, with the
