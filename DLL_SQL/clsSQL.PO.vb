@@ -63,13 +63,13 @@ Partial Public Class clsSQL
     ''' Inserts one line of the grid under psPOID. psStaff is not stored: nothing reads it.
     ''' </summary>
     Public Function insertPODtl(ByVal psPOID As String, ByVal pdr As DataRow, ByVal psStaff As String) As MySqlCommand
-        Return addPODtlValues(cmd("INSERT INTO purchase_order_detail (po_id, " & Join(arrPODtlCol, ", ") & ") VALUES (@po_id, @" & Join(arrPODtlCol, ", @") & ")",
-                              "@po_id", psPOID), pdr)
+        Return withLine(cmd("INSERT INTO purchase_order_detail (po_id, " & Join(arrPODtlCol, ", ") & ") VALUES (@po_id, @" & Join(arrPODtlCol, ", @") & ")",
+                              "@po_id", psPOID), pdr, arrPODtlCol)
     End Function
 
     Public Function updatePODtl(ByVal pdr As DataRow, ByVal psStaff As String) As MySqlCommand
-        Return addPODtlValues(cmd("UPDATE purchase_order_detail SET " & String.Join(", ", arrPODtlCol.Select(Function(s) s & " = @" & s)) & " WHERE poDtl_id = @poDtl_id",
-                              "@poDtl_id", pdr("poDtl_id")), pdr)
+        Return withLine(cmd("UPDATE purchase_order_detail SET " & String.Join(", ", arrPODtlCol.Select(Function(s) s & " = @" & s)) & " WHERE poDtl_id = @poDtl_id",
+                              "@poDtl_id", pdr("poDtl_id")), pdr, arrPODtlCol)
     End Function
 
     Public Function deletePODtl(ByVal pdr As DataRow) As MySqlCommand
@@ -81,16 +81,6 @@ Partial Public Class clsSQL
     ''' </summary>
     Public Function cancelPO(ByVal psPOID As String, ByVal psStaff As String) As MySqlCommand
         Return cmd("UPDATE purchase_order SET invStatus_id = 9 WHERE po_id = @id", "@id", psPOID)
-    End Function
-
-    ''' <summary>
-    ''' The line's values as parameters named after their columns.
-    ''' </summary>
-    Private Function addPODtlValues(ByVal pCmd As MySqlCommand, ByVal pdr As DataRow) As MySqlCommand
-        For Each s As String In arrPODtlCol
-            pCmd.Parameters.AddWithValue("@" & s, pdr(s))
-        Next
-        Return pCmd
     End Function
 
 End Class

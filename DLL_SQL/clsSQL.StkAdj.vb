@@ -69,14 +69,14 @@ Partial Public Class clsSQL
     End Function
 
     Public Function insertStkAdjDtl(ByVal psStkAdjID As String, ByVal pdr As DataRow, ByVal psStaff As String) As MySqlCommand
-        Return withStkAdjDtl(cmd("INSERT INTO stock_adjust_detail (stkAdj_id, stkAdjDtl_update_staff, " & String.Join(", ", sStkAdjDtlCols) & ")" &
-                                 " VALUES (@id, @staff, @" & String.Join(", @", sStkAdjDtlCols) & ")", "@id", psStkAdjID, "@staff", psStaff), pdr)
+        Return withLine(cmd("INSERT INTO stock_adjust_detail (stkAdj_id, stkAdjDtl_update_staff, " & String.Join(", ", sStkAdjDtlCols) & ")" &
+                                 " VALUES (@id, @staff, @" & String.Join(", @", sStkAdjDtlCols) & ")", "@id", psStkAdjID, "@staff", psStaff), pdr, sStkAdjDtlCols)
     End Function
 
     Public Function updateStkAdjDtl(ByVal pdr As DataRow, ByVal psStaff As String) As MySqlCommand
-        Return withStkAdjDtl(cmd("UPDATE stock_adjust_detail SET stkAdjDtl_update_staff = @staff, " &
+        Return withLine(cmd("UPDATE stock_adjust_detail SET stkAdjDtl_update_staff = @staff, " &
                                  String.Join(", ", sStkAdjDtlCols.Select(Function(c) c & " = @" & c)) & " WHERE stkAdjDtl_id = @dtlID",
-                                 "@staff", psStaff, "@dtlID", pdr("stkAdjDtl_id")), pdr)
+                                 "@staff", psStaff, "@dtlID", pdr("stkAdjDtl_id")), pdr, sStkAdjDtlCols)
     End Function
 
     Public Function deleteStkAdjDtl(ByVal pdr As DataRow) As MySqlCommand
@@ -88,16 +88,6 @@ Partial Public Class clsSQL
     ''' </summary>
     Public Function cancelStkAdj(ByVal psStkAdjID As String, ByVal psStaff As String) As MySqlCommand
         Return cmd("UPDATE stock_adjust SET invStatus_id = 9, stkAdj_void_staff = @staff WHERE stkAdj_id = @id", "@staff", psStaff, "@id", psStkAdjID)
-    End Function
-
-    ''' <summary>
-    ''' Binds a line's values as they stand in the grid's row (not doubled by the class).
-    ''' </summary>
-    Private Function withStkAdjDtl(ByVal c As MySqlCommand, ByVal pdr As DataRow) As MySqlCommand
-        For Each sCol As String In sStkAdjDtlCols
-            c.Parameters.AddWithValue("@" & sCol, pdr(sCol))
-        Next
-        Return c
     End Function
 
 End Class

@@ -79,30 +79,14 @@ Partial Public Class clsSQL
     ''' Inserts one line of the grid under psStkInID. psStaff is not stored: nothing reads it.
     ''' </summary>
     Public Function insertStkInDtl(ByVal psStkInID As String, ByVal pdr As DataRow, ByVal psStaff As String) As MySqlCommand
-        Dim c As MySqlCommand = cmd("INSERT INTO stock_in_detail (stkIn_id, " & Join(arrStkInDtlCol, ", ") & ") VALUES (@stkIn_id, @" & Join(arrStkInDtlCol, ", @") & ")",
-                                    "@stkIn_id", psStkInID)
-        addStkInDtlValues(c, pdr)
-        Return c
+        Return withLine(cmd("INSERT INTO stock_in_detail (stkIn_id, " & Join(arrStkInDtlCol, ", ") & ") VALUES (@stkIn_id, @" & Join(arrStkInDtlCol, ", @") & ")",
+                            "@stkIn_id", psStkInID), pdr, arrStkInDtlCol)
     End Function
 
     Public Function updateStkInDtl(ByVal pdr As DataRow, ByVal psStaff As String) As MySqlCommand
-        Dim c As MySqlCommand = cmd("UPDATE stock_in_detail SET " & String.Join(", ", arrStkInDtlCol.Select(Function(s) s & " = @" & s)) & " WHERE stkInDtl_id = @stkInDtl_id",
-                                    "@stkInDtl_id", pdr("stkInDtl_id"))
-        addStkInDtlValues(c, pdr)
-        Return c
+        Return withLine(cmd("UPDATE stock_in_detail SET " & String.Join(", ", arrStkInDtlCol.Select(Function(s) s & " = @" & s)) & " WHERE stkInDtl_id = @stkInDtl_id",
+                            "@stkInDtl_id", pdr("stkInDtl_id")), pdr, arrStkInDtlCol)
     End Function
-
-    ''' <summary>
-    ''' The line's values as parameters named after their columns; the expiry date, yyyy/MM/dd text
-    ''' or a date, goes as a date.
-    ''' </summary>
-    Private Sub addStkInDtlValues(ByVal pCmd As MySqlCommand, ByVal pdr As DataRow)
-        For Each s As String In arrStkInDtlCol
-            Dim v As Object = pdr(s)
-            If s = "stkInDtl_expiry_date" AndAlso Not IsDBNull(v) Then v = If(v.ToString = "", DBNull.Value, CObj(CDate(v)))
-            pCmd.Parameters.AddWithValue("@" & s, v)
-        Next
-    End Sub
 
     Public Function deleteStkInDtl(ByVal pdr As DataRow) As MySqlCommand
         Return cmd("DELETE FROM stock_in_detail WHERE stkInDtl_id = @id", "@id", pdr("stkInDtl_id"))

@@ -111,13 +111,13 @@ Partial Public Class clsSQL
     ''' Inserts one line of the grid under psStkShiftID. psStaff is not stored: nothing reads it.
     ''' </summary>
     Public Function insertStkShiftDtl(ByVal psStkShiftID As String, ByVal pdr As DataRow, ByVal psStaff As String) As MySqlCommand
-        Return withStkShiftDtl(cmd("INSERT INTO stock_shift_detail (stkShift_id, " & String.Join(", ", sStkShiftDtlCols) & ")" &
-                                   " VALUES (@id, @" & String.Join(", @", sStkShiftDtlCols) & ")", "@id", psStkShiftID), pdr)
+        Return withLine(cmd("INSERT INTO stock_shift_detail (stkShift_id, " & String.Join(", ", sStkShiftDtlCols) & ")" &
+                                   " VALUES (@id, @" & String.Join(", @", sStkShiftDtlCols) & ")", "@id", psStkShiftID), pdr, sStkShiftDtlCols)
     End Function
 
     Public Function updateStkShiftDtl(ByVal pdr As DataRow, ByVal psStaff As String) As MySqlCommand
-        Return withStkShiftDtl(cmd("UPDATE stock_shift_detail SET " & String.Join(", ", sStkShiftDtlCols.Select(Function(c) c & " = @" & c)) &
-                                   " WHERE stkShiftDtl_id = @dtlID", "@dtlID", pdr("stkShiftDtl_id")), pdr)
+        Return withLine(cmd("UPDATE stock_shift_detail SET " & String.Join(", ", sStkShiftDtlCols.Select(Function(c) c & " = @" & c)) &
+                                   " WHERE stkShiftDtl_id = @dtlID", "@dtlID", pdr("stkShiftDtl_id")), pdr, sStkShiftDtlCols)
     End Function
 
     Public Function deleteStkShiftDtl(ByVal pdr As DataRow) As MySqlCommand
@@ -129,19 +129,6 @@ Partial Public Class clsSQL
     ''' </summary>
     Public Function cancelStkShift(ByVal psStkShiftID As String, ByVal psStaff As String) As MySqlCommand
         Return cmd("UPDATE stock_shift SET invStatus_id = 9 WHERE stkShift_id = @id", "@id", psStkShiftID)
-    End Function
-
-    ''' <summary>
-    ''' Binds a line's values as they stand in the grid's row (not doubled by the class); the expiry
-    ''' date, yyyy/MM/dd text, goes as a date.
-    ''' </summary>
-    Private Function withStkShiftDtl(ByVal c As MySqlCommand, ByVal pdr As DataRow) As MySqlCommand
-        For Each sCol As String In sStkShiftDtlCols
-            Dim v As Object = pdr(sCol)
-            If sCol = "stkShiftDtl_expiry_date" AndAlso Not IsDBNull(v) Then v = If(v.ToString = "", DBNull.Value, CObj(CDate(v)))
-            c.Parameters.AddWithValue("@" & sCol, v)
-        Next
-        Return c
     End Function
 
 End Class

@@ -27,6 +27,19 @@ Partial Public Class clsSQL
     End Function
 
     ''' <summary>
+    ''' Binds a grid line's values as they stand in its row (the classes do not double them), each
+    ''' as a parameter named after its column; an expiry date, yyyy/MM/dd text or a date, goes as a date.
+    ''' </summary>
+    Private Function withLine(ByVal pCmd As MySqlCommand, ByVal pdr As DataRow, ByVal psCols() As String) As MySqlCommand
+        For Each sCol As String In psCols
+            Dim v As Object = pdr(sCol)
+            If sCol.EndsWith("_expiry_date") AndAlso Not IsDBNull(v) Then v = If(v.ToString = "", DBNull.Value, CObj(CDate(v)))
+            pCmd.Parameters.AddWithValue("@" & sCol, v)
+        Next
+        Return pCmd
+    End Function
+
+    ''' <summary>
     ''' Every location except psLocationID ("0" gives them all).
     ''' </summary>
     Public Function fetchLocation(ByVal psLocationID As String) As MySqlCommand
