@@ -21,12 +21,16 @@ Public Class clsDB
         updateDataSet()
     End Sub
 
+    ''' <summary>
+    ''' Setting the table also sets DataView to a view of it.
+    ''' </summary>
     Public Property DataTable() As DataTable
         Get
             Return mDataTable
         End Get
         Set(value As DataTable)
             mDataTable = value
+            mDataView = New DataView(value)
         End Set
     End Property
 
