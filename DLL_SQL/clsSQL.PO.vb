@@ -63,13 +63,11 @@ Partial Public Class clsSQL
     ''' Inserts one line of the grid under psPOID. psStaff is not stored: nothing reads it.
     ''' </summary>
     Public Function insertPODtl(ByVal psPOID As String, ByVal pdr As DataRow, ByVal psStaff As String) As MySqlCommand
-        Return withLine(cmd("INSERT INTO purchase_order_detail (po_id, " & Join(arrPODtlCol, ", ") & ") VALUES (@po_id, @" & Join(arrPODtlCol, ", @") & ")",
-                              "@po_id", psPOID), pdr, arrPODtlCol)
+        Return insertLine("purchase_order_detail", "po_id", psPOID, pdr, arrPODtlCol)
     End Function
 
     Public Function updatePODtl(ByVal pdr As DataRow, ByVal psStaff As String) As MySqlCommand
-        Return withLine(cmd("UPDATE purchase_order_detail SET " & String.Join(", ", arrPODtlCol.Select(Function(s) s & " = @" & s)) & " WHERE poDtl_id = @poDtl_id",
-                              "@poDtl_id", pdr("poDtl_id")), pdr, arrPODtlCol)
+        Return updateLine("purchase_order_detail", "poDtl_id", pdr, arrPODtlCol)
     End Function
 
     Public Function deletePODtl(ByVal pdr As DataRow) As MySqlCommand

@@ -79,13 +79,11 @@ Partial Public Class clsSQL
     ''' Inserts one line of the grid under psStkInID. psStaff is not stored: nothing reads it.
     ''' </summary>
     Public Function insertStkInDtl(ByVal psStkInID As String, ByVal pdr As DataRow, ByVal psStaff As String) As MySqlCommand
-        Return withLine(cmd("INSERT INTO stock_in_detail (stkIn_id, " & Join(arrStkInDtlCol, ", ") & ") VALUES (@stkIn_id, @" & Join(arrStkInDtlCol, ", @") & ")",
-                            "@stkIn_id", psStkInID), pdr, arrStkInDtlCol)
+        Return insertLine("stock_in_detail", "stkIn_id", psStkInID, pdr, arrStkInDtlCol)
     End Function
 
     Public Function updateStkInDtl(ByVal pdr As DataRow, ByVal psStaff As String) As MySqlCommand
-        Return withLine(cmd("UPDATE stock_in_detail SET " & String.Join(", ", arrStkInDtlCol.Select(Function(s) s & " = @" & s)) & " WHERE stkInDtl_id = @stkInDtl_id",
-                            "@stkInDtl_id", pdr("stkInDtl_id")), pdr, arrStkInDtlCol)
+        Return updateLine("stock_in_detail", "stkInDtl_id", pdr, arrStkInDtlCol)
     End Function
 
     Public Function deleteStkInDtl(ByVal pdr As DataRow) As MySqlCommand

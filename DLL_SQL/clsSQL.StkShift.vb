@@ -111,13 +111,11 @@ Partial Public Class clsSQL
     ''' Inserts one line of the grid under psStkShiftID. psStaff is not stored: nothing reads it.
     ''' </summary>
     Public Function insertStkShiftDtl(ByVal psStkShiftID As String, ByVal pdr As DataRow, ByVal psStaff As String) As MySqlCommand
-        Return withLine(cmd("INSERT INTO stock_shift_detail (stkShift_id, " & String.Join(", ", sStkShiftDtlCols) & ")" &
-                                   " VALUES (@id, @" & String.Join(", @", sStkShiftDtlCols) & ")", "@id", psStkShiftID), pdr, sStkShiftDtlCols)
+        Return insertLine("stock_shift_detail", "stkShift_id", psStkShiftID, pdr, sStkShiftDtlCols)
     End Function
 
     Public Function updateStkShiftDtl(ByVal pdr As DataRow, ByVal psStaff As String) As MySqlCommand
-        Return withLine(cmd("UPDATE stock_shift_detail SET " & String.Join(", ", sStkShiftDtlCols.Select(Function(c) c & " = @" & c)) &
-                                   " WHERE stkShiftDtl_id = @dtlID", "@dtlID", pdr("stkShiftDtl_id")), pdr, sStkShiftDtlCols)
+        Return updateLine("stock_shift_detail", "stkShiftDtl_id", pdr, sStkShiftDtlCols)
     End Function
 
     Public Function deleteStkShiftDtl(ByVal pdr As DataRow) As MySqlCommand

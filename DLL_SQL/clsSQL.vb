@@ -40,6 +40,22 @@ Partial Public Class clsSQL
     End Function
 
     ''' <summary>
+    ''' Inserts a grid line under its record (psParentCol = psParentID).
+    ''' </summary>
+    Private Function insertLine(ByVal psTable As String, ByVal psParentCol As String, ByVal psParentID As String, ByVal pdr As DataRow, ByVal psCols() As String) As MySqlCommand
+        Return withLine(cmd("INSERT INTO " & psTable & " (" & psParentCol & ", " & Join(psCols, ", ") & ") VALUES (@parent, @" & Join(psCols, ", @") & ")",
+                            "@parent", psParentID), pdr, psCols)
+    End Function
+
+    ''' <summary>
+    ''' Rewrites a saved grid line, found by its own id column psIDCol.
+    ''' </summary>
+    Private Function updateLine(ByVal psTable As String, ByVal psIDCol As String, ByVal pdr As DataRow, ByVal psCols() As String) As MySqlCommand
+        Return withLine(cmd("UPDATE " & psTable & " SET " & String.Join(", ", psCols.Select(Function(c) c & " = @" & c)) & " WHERE " & psIDCol & " = @lineID",
+                            "@lineID", pdr(psIDCol)), pdr, psCols)
+    End Function
+
+    ''' <summary>
     ''' Every location except psLocationID ("0" gives them all).
     ''' </summary>
     Public Function fetchLocation(ByVal psLocationID As String) As MySqlCommand
