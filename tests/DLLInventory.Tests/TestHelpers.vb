@@ -109,3 +109,23 @@ Public Class MsgBoxes
     End Sub
 
 End Class
+
+''' <summary>
+''' A test class that reads what the classes' Try blocks log while its test runs.
+''' </summary>
+Public MustInherit Class LoggedTest
+
+    Private ReadOnly miLog As Integer = ErrorLog().Length
+
+    ''' <summary>
+    ''' What the classes logged since the test class was made.
+    ''' </summary>
+    Protected Function NewLog() As String
+        Return ErrorLog().Substring(miLog)
+    End Function
+
+    Protected Sub NoNewErrors()
+        Assert.Equal("", NewLog())
+    End Sub
+
+End Class

@@ -2,8 +2,8 @@
 ''' The purchase-order jobs P1-P6, through clsPO as the clinic program calls it.
 ''' </summary>
 Public Class clsPOTests
+    Inherits LoggedTest
 
-    Private ReadOnly miLog As Integer
     Private ReadOnly mInv As New clsInv("tc", 0)
 
     Public Sub New()
@@ -14,7 +14,6 @@ Public Class clsPOTests
         AddHerb("H004", "白朮", "農本方", 0, pdWeight:=10, piType:=0)
         Exec("UPDATE herb SET herb_cost = IF(herb_id = 'H001', 12.5, 2.5)")
         mInv.refreshHerb(New DataGridView, "py")
-        miLog = ErrorLog().Length
     End Sub
 
     ''' <summary>
@@ -59,10 +58,6 @@ Public Class clsPOTests
     Private Function Shown(ByVal pdv As DataView) As String()
         Return pdv.Cast(Of DataRowView).Select(Function(r) CStr(r("herb_id")) & ":" & CDec(r("poDtl_herb_qty")).ToString("0.#") & "/" & CDec(r("poDtl_confirm_qty")).ToString("0.#")).ToArray()
     End Function
-
-    Private Sub NoNewErrors()
-        Assert.Equal("", ErrorLog().Substring(miLog))
-    End Sub
 
     <Fact>
     Public Sub P1_ListFilterSelectAndInfo_AndTheAdminToolLayout()

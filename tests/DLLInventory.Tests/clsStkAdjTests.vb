@@ -2,8 +2,8 @@
 ''' Stock adjustments A1-A5, through clsStkAdj as the clinic program calls it.
 ''' </summary>
 Public Class clsStkAdjTests
+    Inherits LoggedTest
 
-    Private ReadOnly miLog As Integer
     Private ReadOnly mInv As New clsInv("tc", 0)
 
     Public Sub New()
@@ -12,7 +12,6 @@ Public Class clsStkAdjTests
         AddHerb("H002", "黃芪", "其他", 80)
         AddHerb("H003", "甘草", "其他", 20)
         mInv.refreshHerb(New DataGridView, "py")
-        miLog = ErrorLog().Length
     End Sub
 
     ''' <summary>
@@ -46,10 +45,6 @@ Public Class clsStkAdjTests
     Private Function HerbIDs(ByVal pdv As DataView) As String()
         Return pdv.Cast(Of DataRowView).Select(Function(r) CStr(r("herb_id"))).ToArray()
     End Function
-
-    Private Sub NoNewErrors()
-        Assert.Equal("", ErrorLog().Substring(miLog))
-    End Sub
 
     <Fact>
     Public Sub A1_ListFilterSelectAndInfo()

@@ -2,23 +2,14 @@
 ''' The stock-in jobs S1-S6, through clsStkIn as the clinic program calls it.
 ''' </summary>
 Public Class clsStkInTests
+    Inherits LoggedTest
 
     Public Sub New()
         Reset("stock_in", "stock_in_detail", "herb", "current_stock", "herb_cost", "purchase_order")
         AddHerb("H001", "當歸", "農本方", 50, pdWeight:=500)
         AddHerb("H002", "黃芪", "農本方", 80)
         Exec("UPDATE herb SET herb_cost = 2.5")
-        miLogStart = ErrorLog().Length
     End Sub
-
-    Private ReadOnly miLogStart As Integer
-
-    ''' <summary>
-    ''' What the class logged during this test.
-    ''' </summary>
-    Private Function NewErrors() As String
-        Return ErrorLog().Substring(miLogStart)
-    End Function
 
     Private Function Herb(ByVal psID As String) As DataRow
         Dim inv As New clsInv("tc", 0)
@@ -105,7 +96,7 @@ Public Class clsStkInTests
         si.refreshStkInDtl(New DataGridView, shift, "py")
         si.fetchStkInInfo(shift, txtID, txtPO, txtRemark, lbl)
         Assert.Equal({shift, "T1", "分店"}, {txtID.Text, txtPO.Text, lbl.Text})
-        Assert.Equal("", NewErrors())
+        Assert.Equal("", NewLog())
     End Sub
 
     <Fact>
@@ -121,7 +112,7 @@ Public Class clsStkInTests
         si.refreshStkInDtl(grd, Made("T1", True, 4), "py")
         Assert.Equal("轉移", grd.Columns("stkInDtl_po_qty").HeaderText)
         Assert.Equal("2027/12/31", CType(grd.DataSource, DataView)(0)("stkInDtl_expiry_date"))
-        Assert.Equal("", NewErrors())
+        Assert.Equal("", NewLog())
     End Sub
 
     <Fact>
@@ -149,7 +140,7 @@ Public Class clsStkInTests
 
         si.removeHerb(3)
         Assert.Equal(3, dv.Count)
-        Assert.Equal("", NewErrors())
+        Assert.Equal("", NewLog())
     End Sub
 
     <Fact>
@@ -191,7 +182,7 @@ Public Class clsStkInTests
         ' H001: (4 + 9) / (2 + 3) = 2.6, written as "2.60"; H002: 5 x 2.5 / 5.
         Assert.Equal(2.6D, CDec(Scalar("SELECT herb_cost FROM herb_cost WHERE herb_id = 'H001' AND herbCost_year = YEAR(NOW()) AND herbCost_month = MONTH(NOW())")))
         Assert.Equal(2.5D, CDec(Scalar("SELECT herb_cost FROM herb_cost WHERE herb_id = 'H002'")))
-        Assert.Equal("", NewErrors())
+        Assert.Equal("", NewLog())
     End Sub
 
     <Fact>
@@ -276,8 +267,8 @@ Public Class clsStkInTests
         Assert.Equal(2, CInt(Scalar("SELECT invStatus_id FROM stock_in WHERE stkIn_id = @p0", id)))
         Assert.Equal("H001::0.00:0.00 H002::0.00:0.00", Lines(id))
         Assert.Equal(0L, CLng(Scalar("SELECT COUNT(*) FROM herb_cost")))
-        Assert.Contains("Data too long for column 'stkInDtl_batch_no'", NewErrors())
-        Assert.Contains("Out of range value for column 'herb_cost'", NewErrors())
+        Assert.Contains("Data too long for column 'stkInDtl_batch_no'", NewLog())
+        Assert.Contains("Out of range value for column 'herb_cost'", NewLog())
     End Sub
 
     <Fact>
@@ -302,7 +293,7 @@ Public Class clsStkInTests
         Assert.True(grd.Columns("stkInDtl_po_qty").Visible)
         si.addHerb(Herb("H001"), si.StkInHerb, 8, Barcodes(), Nothing, True)
         Scan(si, "H002", "B1", 6, True)
-        Assert.Equal("", NewErrors())
+        Assert.Equal("", NewLog())
         Using boxes As New MsgBoxes(False)
             Assert.False(si.bUpdateStkIn(id, "PO1", "", "3", "S01", "staff", "陳", "陈", "Chan"))
             Assert.Equal({"以下藥物的入庫量大於訂購量," & vbCrLf & "<黃芪>" & vbCrLf & "以下藥物的入庫量小於訂購量," & vbCrLf & "<當歸>" & vbCrLf & "是否繼續?"}, boxes.Texts)

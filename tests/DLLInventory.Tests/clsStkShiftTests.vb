@@ -3,8 +3,8 @@
 ''' 1, the shifts go to location 2 (分店).
 ''' </summary>
 Public Class clsStkShiftTests
+    Inherits LoggedTest
 
-    Private ReadOnly miLog As Integer
     Private ReadOnly mInv As New clsInv("tc", 0)
 
     Public Sub New()
@@ -13,11 +13,6 @@ Public Class clsStkShiftTests
         AddHerb("H002", "黃芪", "農本方", 2)
         AddHerb("H003", "甘草", "其他", 20)
         mInv.refreshHerb(New DataGridView, "py")
-        miLog = ErrorLog().Length
-    End Sub
-
-    Private Sub NoNewErrors()
-        Assert.Equal("", ErrorLog().Substring(miLog))
     End Sub
 
     ''' <summary>

@@ -2,8 +2,8 @@
 ''' The stock take K1-K7, through clsStkTake as the clinic program calls it, and its rules.
 ''' </summary>
 Public Class clsStkTakeTests
+    Inherits LoggedTest
 
-    Private ReadOnly miLog As Integer = ErrorLog().Length
 
     Public Sub New()
         Reset("herb", "current_stock", "herb_function", "stock_take", "stock_take_detail")
@@ -67,13 +67,6 @@ Public Class clsStkTakeTests
         tk.fetchStkTakeDtl("", grd, "py", Excel({"H001", "47.5"}))
         Assert.True(tk.bInsertStkTake(New TextBox With {.Text = "ST1"}, "Ann's count", "2", "S1", "Ann", "安", "安", "Ann"))
         Return tk
-    End Function
-
-    ''' <summary>
-    ''' What the class's Try blocks logged during this test.
-    ''' </summary>
-    Private Function NewLog() As String
-        Return ErrorLog().Substring(miLog)
     End Function
 
     Private Function Ids(ByVal dv As DataView, Optional ByVal psCol As String = "herb_id") As String()
