@@ -28,10 +28,12 @@ Partial Public Class clsSQL
 
     ''' <summary>
     ''' The lines of one stock-in ("-" gives none, with the columns). The expiry date comes as
-    ''' yyyy/MM/dd text, the form clsStkIn writes and compares.
+    ''' yyyy/MM/dd text, the form clsStkIn writes and compares; a line saved with no subtotal (an
+    ''' order's line not yet received) comes with 0.
     ''' </summary>
     Public Function fetchStkInDtl(ByVal psStkInID As String) As MySqlCommand
-        Return cmd("SELECT stkInDtl_id, stkIn_id, " & Join(arrStkInDtlCol, ", ").Replace("stkInDtl_expiry_date", "DATE_FORMAT(stkInDtl_expiry_date, '%Y/%m/%d') AS stkInDtl_expiry_date") &
+        Return cmd("SELECT stkInDtl_id, stkIn_id, " & Join(arrStkInDtlCol, ", ").Replace("stkInDtl_expiry_date", "DATE_FORMAT(stkInDtl_expiry_date, '%Y/%m/%d') AS stkInDtl_expiry_date") _
+                   .Replace("stkInDtl_sub_cost", "IFNULL(stkInDtl_sub_cost, 0) AS stkInDtl_sub_cost") &
                    " FROM stock_in_detail WHERE stkIn_id = @id ORDER BY stkInDtl_id", "@id", psStkInID)
     End Function
 

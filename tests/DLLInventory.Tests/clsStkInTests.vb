@@ -5,7 +5,7 @@ Public Class clsStkInTests
     Inherits LoggedTest
 
     Public Sub New()
-        Reset("stock_in", "stock_in_detail", "herb", "current_stock", "herb_cost", "purchase_order")
+        Reset("stock_in", "stock_in_detail", "herb", "current_stock", "herb_cost", "purchase_order", "purchase_order_detail")
         AddHerb("H001", "當歸", "農本方", 50, pdWeight:=500)
         AddHerb("H002", "黃芪", "農本方", 80)
         Exec("UPDATE herb SET herb_cost = 2.5")
@@ -168,20 +168,27 @@ Public Class clsStkInTests
         End Using
         Assert.Equal("H001::4.00:2.00 H001:B1:3.00:3.00 H002::5.00:5.00", Lines("SI-1"))
         Assert.Equal("李", Scalar("SELECT stkIn_staff_name_tc FROM stock_in"))
-        Dim created As Date = CDate(Scalar("SELECT stkIn_dt FROM stock_in"))
+
+        ' An order's stock-in, confirmed with H001 received by hand and H002 never delivered.
+        Exec("INSERT INTO purchase_order (po_id, po_dt, invStatus_id, location_id) VALUES ('P1', NOW(), 3, 1)")
+        Exec("INSERT INTO purchase_order_detail (po_id, herb_id, poDtl_herb_brand_tc, poDtl_confirm_qty, poDtl_cost) VALUES ('P1', 'H001', '農本方', 5, 2), ('P1', 'H002', '農本方', 3, 2.5)")
+        Dim po As New clsPO("tc", 0) With {.POID = "P1"}
+        po.fetchPODtl("P1", New DataGridView, "py")
+        Using New MsgBoxes : po.bInsertStkIn("S01", "staff", "陳", "陈", "Chan") : End Using
+        Dim id As String = CStr(Scalar("SELECT stkIn_id FROM stock_in WHERE po_id = 'P1'"))
+        Dim created As Date = CDate(Scalar("SELECT stkIn_dt FROM stock_in WHERE po_id = 'P1'"))
         Threading.Thread.Sleep(1000)
 
-        si = Opened("SI-1", True)
-        si.StkInHerb(0)("stkInDtl_confirm_qty") = 2 : si.StkInHerb(0)("stkInDtl_sub_cost") = 4
-        si.StkInHerb(1)("stkInDtl_confirm_qty") = 3 : si.StkInHerb(1)("stkInDtl_sub_cost") = 9
-        Using New MsgBoxes
-            Assert.True(si.bUpdateStkIn("SI-1", "", "改", "8", "S03", "staff3", "張", "张", "Cheung"))
+        si = Opened(id, True)
+        si.addHerb(Herb("H001"), si.StkInHerb, 4, Barcodes(), , True)
+        Using boxes As New MsgBoxes
+            Assert.True(si.bUpdateStkIn(id, "P1", "", "8", "S03", "staff3", "張", "张", "Cheung"))
+            Assert.Empty(boxes.Texts)
         End Using
-        Assert.Equal("8|S02|李|Cheung", Scalar("SELECT CONCAT_WS('|', invStatus_id, stkIn_staff_id, stkIn_staff_name_tc, stkIn_confirm_staff_en) FROM stock_in"))
-        Assert.Equal(created, CDate(Scalar("SELECT stkIn_dt FROM stock_in")))
-        ' H001: (4 + 9) / (2 + 3) = 2.6, written as "2.60"; H002: 5 x 2.5 / 5.
-        Assert.Equal(2.6D, CDec(Scalar("SELECT herb_cost FROM herb_cost WHERE herb_id = 'H001' AND herbCost_year = YEAR(NOW()) AND herbCost_month = MONTH(NOW())")))
-        Assert.Equal(2.5D, CDec(Scalar("SELECT herb_cost FROM herb_cost WHERE herb_id = 'H002'")))
+        Assert.Equal("8|S01|陳|Cheung", Scalar("SELECT CONCAT_WS('|', invStatus_id, stkIn_staff_id, stkIn_staff_name_tc, stkIn_confirm_staff_en) FROM stock_in WHERE po_id = 'P1'"))
+        Assert.Equal(created, CDate(Scalar("SELECT stkIn_dt FROM stock_in WHERE po_id = 'P1'")))
+        ' H001: 4 received at the order's cost 2; H002, never received, gets no cost.
+        Assert.Equal("H001:2.00", Scalar("SELECT GROUP_CONCAT(herb_id, ':', herb_cost) FROM herb_cost WHERE herbCost_year = YEAR(NOW()) AND herbCost_month = MONTH(NOW())"))
         Assert.Equal("", NewLog())
     End Sub
 
