@@ -937,7 +937,7 @@ Public Class clsPO
 
                 ' An order with invStatus_id 8 is refused with the message that it is completed.
                 ' There is no message for languages other than tc, sc and en.
-                If dbPO.DataTable.Select("po_id = '" & psPOID & "' AND invStatus_id = '8'").Length > 0 Then
+                If dbPO.DataTable.Select("po_id = '" & psPOID.Replace("'", "''") & "' AND invStatus_id = '8'").Length > 0 Then
                     Select Case msLang
                         Case "tc" : MsgBox("此訂單已經覆核完成, 不可修改", MsgBoxStyle.Exclamation, "提示")
                         Case "sc" : MsgBox("此订单已经覆核完成, 不可修改", MsgBoxStyle.Exclamation, "提示")
@@ -950,14 +950,14 @@ Public Class clsPO
                     ' For status "2", the creator and creation time already stored for the order
                     ' are kept. The caller's names are still passed in the later parameters of
                     ' updatePO.
-                    If psStatus = "2" AndAlso dbPO.DataTable.Select("po_id = '" & psPOID & "'").Length > 0 Then
-                        sStaff_id = dbPO.DataTable.Select("po_id = '" & psPOID & "'")(0).Item("po_staff_id").ToString.Trim
-                        sStaff_tc = dbPO.DataTable.Select("po_id = '" & psPOID & "'")(0).Item("po_staff_name_tc").ToString.Trim
-                        sStaff_sc = dbPO.DataTable.Select("po_id = '" & psPOID & "'")(0).Item("po_staff_name_sc").ToString.Trim
-                        sStaff_en = dbPO.DataTable.Select("po_id = '" & psPOID & "'")(0).Item("po_staff_name_en").ToString.Trim
+                    If psStatus = "2" AndAlso dbPO.DataTable.Select("po_id = '" & psPOID.Replace("'", "''") & "'").Length > 0 Then
+                        sStaff_id = dbPO.DataTable.Select("po_id = '" & psPOID.Replace("'", "''") & "'")(0).Item("po_staff_id").ToString.Trim
+                        sStaff_tc = dbPO.DataTable.Select("po_id = '" & psPOID.Replace("'", "''") & "'")(0).Item("po_staff_name_tc").ToString.Trim
+                        sStaff_sc = dbPO.DataTable.Select("po_id = '" & psPOID.Replace("'", "''") & "'")(0).Item("po_staff_name_sc").ToString.Trim
+                        sStaff_en = dbPO.DataTable.Select("po_id = '" & psPOID.Replace("'", "''") & "'")(0).Item("po_staff_name_en").ToString.Trim
                         ' The stored date is sent as "yyyy/MM/dd HH:mm:ss". For other statuses an
                         ' empty string is sent.
-                        sStaffDt = CDate(dbPO.DataTable.Select("po_id = '" & psPOID & "'")(0).Item("po_dt")).ToString("yyyy/MM/dd HH:mm:ss")
+                        sStaffDt = CDate(dbPO.DataTable.Select("po_id = '" & psPOID.Replace("'", "''") & "'")(0).Item("po_dt")).ToString("yyyy/MM/dd HH:mm:ss")
                     Else
                         sStaff_id = psStaff_id
                         sStaff_tc = psStaff_tc

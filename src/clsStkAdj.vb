@@ -790,7 +790,7 @@ Public Class clsStkAdj
             End If
 
             Call reloadStkAdj()
-            If dbStkAdj.DataTable.Select("stkAdj_id = '" & psStkAdjID & "' AND invStatus_id = '8'" _
+            If dbStkAdj.DataTable.Select("stkAdj_id = '" & psStkAdjID.Replace("'", "''") & "' AND invStatus_id = '8'" _
                                          ).Length > 0 Then
                 Select Case msLang
                     Case "tc"
@@ -803,12 +803,12 @@ Public Class clsStkAdj
 
                 Return False
             Else
-                If psStatus = "8" AndAlso dbStkAdj.DataTable.Select("stkAdj_id = '" & psStkAdjID & "'").Length > 0 Then
-                    sStaffID = dbStkAdj.DataTable.Select("stkAdj_id = '" & psStkAdjID & "'")(0).Item("stkAdj_staff_id").ToString.Trim
-                    sStaffName_tc = dbStkAdj.DataTable.Select("stkAdj_id = '" & psStkAdjID & "'")(0).Item("stkAdj_staff_name_tc").ToString.Trim
-                    sStaffName_sc = dbStkAdj.DataTable.Select("stkAdj_id = '" & psStkAdjID & "'")(0).Item("stkAdj_staff_name_sc").ToString.Trim
-                    sStaffName_en = dbStkAdj.DataTable.Select("stkAdj_id = '" & psStkAdjID & "'")(0).Item("stkAdj_staff_name_en").ToString.Trim
-                    sConfirmedDate = CDate(dbStkAdj.DataTable.Select("stkAdj_id = '" & psStkAdjID & "'")(0).Item("stkAdj_dt")).ToString("yyyy/MM/dd HH:mm:ss")
+                If psStatus = "8" AndAlso dbStkAdj.DataTable.Select("stkAdj_id = '" & psStkAdjID.Replace("'", "''") & "'").Length > 0 Then
+                    sStaffID = dbStkAdj.DataTable.Select("stkAdj_id = '" & psStkAdjID.Replace("'", "''") & "'")(0).Item("stkAdj_staff_id").ToString.Trim
+                    sStaffName_tc = dbStkAdj.DataTable.Select("stkAdj_id = '" & psStkAdjID.Replace("'", "''") & "'")(0).Item("stkAdj_staff_name_tc").ToString.Trim
+                    sStaffName_sc = dbStkAdj.DataTable.Select("stkAdj_id = '" & psStkAdjID.Replace("'", "''") & "'")(0).Item("stkAdj_staff_name_sc").ToString.Trim
+                    sStaffName_en = dbStkAdj.DataTable.Select("stkAdj_id = '" & psStkAdjID.Replace("'", "''") & "'")(0).Item("stkAdj_staff_name_en").ToString.Trim
+                    sConfirmedDate = CDate(dbStkAdj.DataTable.Select("stkAdj_id = '" & psStkAdjID.Replace("'", "''") & "'")(0).Item("stkAdj_dt")).ToString("yyyy/MM/dd HH:mm:ss")
                 Else
                     sStaffID = psStaff_id
                     sStaffName_tc = psStaff_tc

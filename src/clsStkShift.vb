@@ -1438,7 +1438,7 @@ Public Class clsStkShift
             ' message is shown, but False is still returned.
             reloadStkShift()
             'To check whether the Stock Shift has confirmed status
-            If dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID & "' AND invStatus_id = '8'").Length > 0 Then
+            If dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID.Replace("'", "''") & "' AND invStatus_id = '8'").Length > 0 Then
 
                 Select Case msLang
                     Case "tc"
@@ -1453,15 +1453,15 @@ Public Class clsStkShift
 
             'If confirmed, get staff ID
             'If Not confirmed, get user who modified
-            If psStatus = "8" AndAlso dbStkShift.DataTable.Select("stkShift_id =  '" & psStkShiftID & "'").Length > 0 Then
+            If psStatus = "8" AndAlso dbStkShift.DataTable.Select("stkShift_id =  '" & psStkShiftID.Replace("'", "''") & "'").Length > 0 Then
                 ' The update confirms the transfer (status 8). The creator's ID and names are
                 ' taken from the stored transfer, so confirming keeps the original creator. sStaff
                 ' here carries the stored transfer date in yyyy/MM/dd HH:mm:ss form, not a name.
-                sStaff_id = dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID & "'")(0).Item("stkShift_staff_id").ToString.Trim
-                sStaff_tc = dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID & "'")(0).Item("stkShift_staff_name_tc").ToString.Trim
-                sStaff_sc = dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID & "'")(0).Item("stkShift_staff_name_sc").ToString.Trim
-                sStaff_en = dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID & "'")(0).Item("stkShift_staff_name_en").ToString.Trim
-                sStaff = CDate(dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID & "'")(0).Item("stkShift_dt")).ToString("yyyy/MM/dd HH:mm:ss")
+                sStaff_id = dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID.Replace("'", "''") & "'")(0).Item("stkShift_staff_id").ToString.Trim
+                sStaff_tc = dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID.Replace("'", "''") & "'")(0).Item("stkShift_staff_name_tc").ToString.Trim
+                sStaff_sc = dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID.Replace("'", "''") & "'")(0).Item("stkShift_staff_name_sc").ToString.Trim
+                sStaff_en = dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID.Replace("'", "''") & "'")(0).Item("stkShift_staff_name_en").ToString.Trim
+                sStaff = CDate(dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID.Replace("'", "''") & "'")(0).Item("stkShift_dt")).ToString("yyyy/MM/dd HH:mm:ss")
             Else
                 ' For any status other than 8, or a transfer missing from the list, the caller
                 ' becomes the recorded staff and sStaff stays empty.
@@ -1711,10 +1711,10 @@ Public Class clsStkShift
                 Dim sStaff_sc As String = ""
                 Dim sStaff_en As String = ""
 
-                If dbStkShift.DataTable.Select("stkShift_id =  '" & sID & "'").Length > 0 Then
-                    sStaff_tc = dbStkShift.DataTable.Select("stkShift_id = '" & sID & "'")(0).Item("stkShift_staff_name_tc").ToString.Trim
-                    sStaff_sc = dbStkShift.DataTable.Select("stkShift_id = '" & sID & "'")(0).Item("stkShift_staff_name_sc").ToString.Trim
-                    sStaff_en = dbStkShift.DataTable.Select("stkShift_id = '" & sID & "'")(0).Item("stkShift_staff_name_en").ToString.Trim
+                If dbStkShift.DataTable.Select("stkShift_id =  '" & sID.Replace("'", "''") & "'").Length > 0 Then
+                    sStaff_tc = dbStkShift.DataTable.Select("stkShift_id = '" & sID.Replace("'", "''") & "'")(0).Item("stkShift_staff_name_tc").ToString.Trim
+                    sStaff_sc = dbStkShift.DataTable.Select("stkShift_id = '" & sID.Replace("'", "''") & "'")(0).Item("stkShift_staff_name_sc").ToString.Trim
+                    sStaff_en = dbStkShift.DataTable.Select("stkShift_id = '" & sID.Replace("'", "''") & "'")(0).Item("stkShift_staff_name_en").ToString.Trim
                 End If
 
                 ' The stock-in is keyed by the StkShiftID property, not by sID, so both must name

@@ -842,7 +842,7 @@ Public Class clsStkTake
 
             ' Status "8" marks a completed stocktake, which this method refuses to save. Only tc,
             ' sc and en show a message; any other language returns False with no message.
-            If dbStkTake.DataTable.Select("stkTake_id = '" & psStkTakeID & "'" & " AND invStatus_id = '8'").Length > 0 Then
+            If dbStkTake.DataTable.Select("stkTake_id = '" & psStkTakeID.Replace("'", "''") & "'" & " AND invStatus_id = '8'").Length > 0 Then
                 Select Case msLang
                     Case "tc"
                         MsgBox("此盤點已經覆核完成, 不可修改", MsgBoxStyle.Exclamation, "提示")
@@ -859,12 +859,12 @@ Public Class clsStkTake
             ' are read back from the stored header row. The passed staff names then go in only as
             ' the confirming staff. Otherwise the passed staff fill both roles and the confirm
             ' date stays empty.
-            If psStatus = "8" AndAlso dbStkTake.DataTable.Select("stkTake_id = '" & psStkTakeID & "'").Length > 0 Then
-                sStaff_id = dbStkTake.DataTable.Select("stkTake_id = '" & psStkTakeID & "'")(0).Item("stkTake_staff_id").ToString.Trim
-                sStaff_tc = dbStkTake.DataTable.Select("stkTake_id = '" & psStkTakeID & "'")(0).Item("stkTake_staff_name_tc").ToString.Trim
-                sStaff_sc = dbStkTake.DataTable.Select("stkTake_id = '" & psStkTakeID & "'")(0).Item("stkTake_staff_name_sc").ToString.Trim
-                sStaff_en = dbStkTake.DataTable.Select("stkTake_id = '" & psStkTakeID & "'")(0).Item("stkTake_staff_name_en").ToString.Trim
-                sConfirm_dt = CDate(dbStkTake.DataTable.Select("stkTake_id = '" & psStkTakeID & "'")(0).Item("stkTake_dt")).ToString("yyyy/MM/dd HH:mm:ss")
+            If psStatus = "8" AndAlso dbStkTake.DataTable.Select("stkTake_id = '" & psStkTakeID.Replace("'", "''") & "'").Length > 0 Then
+                sStaff_id = dbStkTake.DataTable.Select("stkTake_id = '" & psStkTakeID.Replace("'", "''") & "'")(0).Item("stkTake_staff_id").ToString.Trim
+                sStaff_tc = dbStkTake.DataTable.Select("stkTake_id = '" & psStkTakeID.Replace("'", "''") & "'")(0).Item("stkTake_staff_name_tc").ToString.Trim
+                sStaff_sc = dbStkTake.DataTable.Select("stkTake_id = '" & psStkTakeID.Replace("'", "''") & "'")(0).Item("stkTake_staff_name_sc").ToString.Trim
+                sStaff_en = dbStkTake.DataTable.Select("stkTake_id = '" & psStkTakeID.Replace("'", "''") & "'")(0).Item("stkTake_staff_name_en").ToString.Trim
+                sConfirm_dt = CDate(dbStkTake.DataTable.Select("stkTake_id = '" & psStkTakeID.Replace("'", "''") & "'")(0).Item("stkTake_dt")).ToString("yyyy/MM/dd HH:mm:ss")
             Else
                 sStaff_id = psStaff_id
                 sStaff_tc = psStaff_tc

@@ -216,26 +216,26 @@ Public Class clsPOTests
 
     <Fact>
     Public Sub AnUpdateWritesAddedChangedAndRemovedLines_KeepingThePendingOrdersCreator()
-        SavedPO("P1")
+        SavedPO("P'1")
         Dim dv As DataView = Nothing
-        Dim po As clsPO = Opened(dv, "P1")
+        Dim po As clsPO = Opened(dv, "P'1")
         dv(0)("poDtl_herb_qty") = 9 : dv(0)("poDtl_sub_cost") = 112.5
         po.removeHerb(1)
         Add(po, dv, "H004")
         Using boxes As New MsgBoxes
-            Assert.True(po.bUpdatePO("P1", "改", po.dblCalculateTotal(dv.ToTable).ToString, "2", "S02", "staff2", "李", "李", "Lee"))
+            Assert.True(po.bUpdatePO("P'1", "改", po.dblCalculateTotal(dv.ToTable).ToString, "2", "S02", "staff2", "李", "李", "Lee"))
             Assert.Empty(boxes.Texts)
         End Using
-        Assert.Equal("H001:9/7:112.5 H004:1/1:2.5", Lines("P1"))
+        Assert.Equal("H001:9/7:112.5 H004:1/1:2.5", Lines("P'1"))
         Assert.Equal("S1|陳大文|2026-05-04 10:00:00|改|115.00|", Scalar("SELECT CONCAT_WS('|', po_staff_id, po_staff_name_tc, po_dt, po_remark, po_total_cost, po_confirm_staff_tc) FROM purchase_order"))
 
         ' Confirming (status 3) records the confirming staff.
-        po = Opened(dv, "P1", True)
+        po = Opened(dv, "P'1", True)
         dv(1)("poDtl_confirm_qty") = 3
         Using New MsgBoxes
-            Assert.True(po.bUpdatePO("P1", "改", "115", "3", "S03", "staff3", "張", "张", "Cheung"))
+            Assert.True(po.bUpdatePO("P'1", "改", "115", "3", "S03", "staff3", "張", "张", "Cheung"))
         End Using
-        Assert.Equal("H001:9/7:112.5 H004:1/3:2.5", Lines("P1"))
+        Assert.Equal("H001:9/7:112.5 H004:1/3:2.5", Lines("P'1"))
         Assert.Equal("3|S03|張|Cheung", Scalar("SELECT CONCAT_WS('|', invStatus_id, po_staff_id, po_staff_name_tc, po_confirm_staff_en) FROM purchase_order WHERE po_confirm_dt IS NOT NULL"))
         NoNewErrors()
     End Sub
@@ -337,15 +337,15 @@ Public Class clsPOTests
 
     <Fact>
     Public Sub ACompletedOrderIsRefused()
-        SavedPO("P1", 8)
+        SavedPO("P'1", 8)
         Dim dv As DataView = Nothing
-        Dim po As clsPO = Opened(dv, "P1")
+        Dim po As clsPO = Opened(dv, "P'1")
         dv(0)("poDtl_herb_qty") = 1
         Using boxes As New MsgBoxes
-            Assert.False(po.bUpdatePO("P1", "", "0", "2", "S01", "staff", "陳", "陈", "Chan"))
+            Assert.False(po.bUpdatePO("P'1", "", "0", "2", "S01", "staff", "陳", "陈", "Chan"))
             Assert.Equal({"此訂單已經覆核完成, 不可修改"}, boxes.Texts)
         End Using
-        Assert.Equal("H001:7/7:87.5 H002:2/0:5", Lines("P1"))
+        Assert.Equal("H001:7/7:87.5 H002:2/0:5", Lines("P'1"))
     End Sub
 
     <Fact>

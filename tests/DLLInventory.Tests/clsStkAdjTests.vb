@@ -202,29 +202,29 @@ Public Class clsStkAdjTests
 
     <Fact>
     Public Sub Update_RefusesACompletedAdjustment()
-        SavedAdj("A1")
+        SavedAdj()
         Exec("UPDATE stock_adjust SET invStatus_id = 8")
         Dim dv As DataView = Nothing
-        Dim adj As clsStkAdj = Opened(dv, "A1")
+        Dim adj As clsStkAdj = Opened(dv, "A'1")
         dv(0)("stkAdjDtl_reason") = "改"
         Using boxes As New MsgBoxes
-            Assert.False(adj.bUpdateStkAdj("A1", "", "8", "S2", "wong", "黃小明", "黄小明", "Wong"))
+            Assert.False(adj.bUpdateStkAdj("A'1", "", "8", "S2", "wong", "黃小明", "黄小明", "Wong"))
             Assert.Equal({"此調整已經覆核完成, 不可修改"}, boxes.Texts)
         End Using
-        Assert.Equal({"H001 -3.00 破損", "H002 2.00 多出"}, Lines("A1"))
+        Assert.Equal({"H001 -3.00 破損", "H002 2.00 多出"}, Lines("A'1"))
     End Sub
 
     <Fact>
     Public Sub Update_WritesAddedChangedAndRemovedLines()
-        SavedAdj("A1")
+        SavedAdj()
         Dim dv As DataView = Nothing
-        Dim adj As clsStkAdj = Opened(dv, "A1")
+        Dim adj As clsStkAdj = Opened(dv, "A'1")
         dv(0)("stkAdjDtl_reason") = "蟲蛀"
         adj.removeHerb(1)
         adj.addHerb(mInv.drSelectHerb("H003"), dv)
         dv(1)("stkAdjDtl_reason") = "贈品"
-        Assert.True(adj.bUpdateStkAdj("A1", "月結", "2", "S2", "wong", "黃小明", "黄小明", "Wong"))
-        Assert.Equal({"H001 -3.00 蟲蛀", "H003 1.00 贈品"}, Lines("A1"))
+        Assert.True(adj.bUpdateStkAdj("A'1", "月結", "2", "S2", "wong", "黃小明", "黄小明", "Wong"))
+        Assert.Equal({"H001 -3.00 蟲蛀", "H003 1.00 贈品"}, Lines("A'1"))
         Assert.Equal("2 S2 黃小明 1", CStr(Scalar("SELECT CONCAT_WS(' ', invStatus_id, stkAdj_staff_id, stkAdj_staff_name_tc, stkAdj_confirm_dt IS NULL) FROM stock_adjust")))
         NoNewErrors()
     End Sub

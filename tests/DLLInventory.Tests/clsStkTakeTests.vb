@@ -261,17 +261,17 @@ Public Class clsStkTakeTests
         Dim tk As clsStkTake = Sheet(grd)
         tk.selectSetting("無此牌", "0", 0, 0, True)
         Using boxes As New MsgBoxes
-            Assert.False(tk.bInsertStkTake(New TextBox With {.Text = "ST1"}, "", "2", "S1", "Ann", "安", "安", "Ann"))
+            Assert.False(tk.bInsertStkTake(New TextBox With {.Text = "ST'1"}, "", "2", "S1", "Ann", "安", "安", "Ann"))
             Assert.Equal({"沒有藥物"}, boxes.Texts)
         End Using
         tk.TempSaveMode = True
-        Assert.True(tk.bInsertStkTake(New TextBox With {.Text = "ST1"}, "", "2", "S1", "Ann", "安", "安", "Ann"))
+        Assert.True(tk.bInsertStkTake(New TextBox With {.Text = "ST'1"}, "", "2", "S1", "Ann", "安", "安", "Ann"))
         Assert.Equal(3L, Scalar("SELECT COUNT(*) FROM stock_take_detail"))
 
         Exec("UPDATE stock_take SET invStatus_id = 8")
-        tk = Sheet(grd, "ST1", pbConfirm:=True)
+        tk = Sheet(grd, "ST'1", pbConfirm:=True)
         Using boxes As New MsgBoxes
-            Assert.False(tk.bUpdateStkTake("ST1", "again", "8", "S3", "陳", "陈", "Chan"))
+            Assert.False(tk.bUpdateStkTake("ST'1", "again", "8", "S3", "陳", "陈", "Chan"))
             Assert.Equal({"此盤點已經覆核完成, 不可修改"}, boxes.Texts)
         End Using
         Assert.Equal("", Scalar("SELECT stkTake_remark FROM stock_take"))
