@@ -588,8 +588,8 @@ Public Class clsStkTake
     Public Sub refreshBrand(pcmb As ComboBox)
         Dim db As clsDB = Nothing
         Try
-            ' Brand names are always read with the "tc" argument, whatever the display language.
-            db = New clsDB(clsSQL.fetchBrand(False, "tc"))
+            ' Brand names are read in the display language, the brand column selectSetting filters.
+            db = New clsDB(clsSQL.fetchBrand(False, msLang))
 
             Select Case msLang
                 Case "tc"

@@ -150,18 +150,19 @@ Public Class clsStkTakeTests
 
     <Fact>
     Public Sub K4_ChoiceListsFiltersSortPagerAndChecks()
+        Exec("UPDATE herb SET herb_brand_en = IF(herb_brand_tc = '農本方', 'Nong''s', 'Other')")
         Dim grd As DataGridView = Grid()
-        Dim tk As clsStkTake = Sheet(grd)
+        Dim tk As clsStkTake = Sheet(grd, psLang:="en")
         Dim dv As DataView = CType(grd.DataSource, DataView)
         Dim cmbBrand As New ComboBox, cmbFunc As New ComboBox, cmbSort As New ComboBox
         tk.refreshBrand(cmbBrand)
-        Assert.Equal({"全部", "其他", "農本方"}, cmbBrand.Items.Cast(Of String).ToArray())
+        Assert.Equal({"All", "Nong's", "Other"}, cmbBrand.Items.Cast(Of String).ToArray())
         tk.refreshFunction(cmbFunc)
-        Assert.Equal({"全部", "補益藥", "解表藥"}, Ids(CType(cmbFunc.DataSource, DataView), "func_name"))
+        Assert.Equal({"All", "補益藥", "解表藥"}, Ids(CType(cmbFunc.DataSource, DataView), "func_name"))
         tk.refreshSortOrder(cmbSort, grd)
         Assert.Contains("stkTakeDtl_herb_cal_qty", Ids(CType(cmbSort.DataSource, DataView), "sort_id"))
 
-        tk.selectSetting("農本方", "0", 0, 0, True)
+        tk.selectSetting(CStr(cmbBrand.Items(1)), "0", 0, 0, True)
         tk.sortSetting("herb_id", False)
         Dim tlp As New TableLayoutPanel
         tk.refreshNavigator(grd, tlp)
