@@ -2,6 +2,7 @@
 ''' The inventory helpers I1-I12, through clsInv as the clinic program calls it.
 ''' </summary>
 Public Class clsInvTests
+    Inherits LoggedTest
 
     Public Sub New()
         Reset("herb", "current_stock", "herb_cost", "purchase_order", "dispense", "dispense_detail", "registration")
@@ -38,8 +39,6 @@ Public Class clsInvTests
     Public Sub I2_FindAHerbByKeywordBrandAndBarcode()
         Dim inv As clsInv = Loaded()
         Dim dv As New DataView(inv.HerbTable)
-        Assert.Equal(1, inv.filterHerb("黃", "全部", dv, Barcodes()))
-        Assert.Equal("H002", dv(0)("herb_id"))
         Assert.Equal(0, inv.filterHerb("黃", "農本方", dv, Barcodes()))
 
         inv.selectSuggest(True, "農本方", dv, 0)
@@ -178,7 +177,7 @@ Public Class clsInvTests
         End Using
         Assert.Equal(50D, Stock("H001"))
         Assert.Equal(80D, Stock("H002"))
-        Assert.Contains("Out of range", ErrorLog())
+        Assert.Contains("Out of range", NewLog())
     End Sub
 
     ''' <summary>

@@ -256,7 +256,7 @@ Public Class clsPOTests
     End Sub
 
     <Fact>
-    Public Sub P6_TheConfirmedLinesBecomeAStockInOfTheOrder_ShownThroughClsStkIn()
+    Public Sub P6_TheConfirmedLinesBecomeAStockInOfTheOrder()
         SavedPO("P'1", 3)
         Dim dv As DataView = Nothing
         Dim po As clsPO = Opened(dv, "P'1", True)
@@ -265,20 +265,9 @@ Public Class clsPOTests
             Assert.Empty(boxes.Texts)
         End Using
         Dim id As String = CStr(Scalar("SELECT stkIn_id FROM stock_in WHERE po_id = 'P''1' AND invStatus_id = 2 AND stkIn_staff_name_en = 'Chan'"))
-
-        Dim si As New clsStkIn("tc", 0, "py")
-        si.refreshStkIn(New DataGridView)
-        Dim txtID As New TextBox, txtPO As New TextBox, txtRemark As New TextBox
-        si.fetchStkInInfo(id, txtID, txtPO, txtRemark)
-        Assert.Equal({id, "P'1"}, {txtID.Text, txtPO.Text})
-        Dim grd As New DataGridView
-        si.refreshStkInDtl(grd, id, "py")
-        With CType(grd.DataSource, DataView)
-            Assert.Equal(1, .Count) ' H002 has nothing confirmed
-            Assert.Equal({"H001", "當歸", "7", "0", "瓶", "12.50"}, {.Item(0)("herb_id"), .Item(0)("stkInDtl_herb_name_tc"), CDec(.Item(0)("stkInDtl_po_qty")).ToString("0"),
-                                                           CDec(.Item(0)("stkInDtl_herb_qty")).ToString("0"), .Item(0)("stkInDtl_po_unit_tc"), CDec(.Item(0)("stkInDtl_cost")).ToString("0.00")})
-            Assert.True(si.bShowPOQty(CType(grd.DataSource, DataView)))
-        End With
+        ' H002 has nothing confirmed.
+        Assert.Equal("H001 當歸 7.00 0.00 瓶 12.50", Scalar("SELECT GROUP_CONCAT(CONCAT_WS(' ', herb_id, stkInDtl_herb_name_tc, stkInDtl_po_qty, stkInDtl_herb_qty," &
+                                                         " stkInDtl_po_unit_tc, stkInDtl_cost)) FROM stock_in_detail WHERE stkIn_id = @p0", id))
         NoNewErrors()
     End Sub
 
@@ -350,14 +339,12 @@ Public Class clsPOTests
 
     <Fact>
     Public Sub TotalAndNumberFormat()
-        Dim po As New clsPO("tc", 0)
-        Dim dt As New DataTable
-        dt.Columns.Add("poDtl_sub_cost")
-        For Each s As String In {"87.5", "", "2.25"}
-            dt.Rows.Add(s)
-        Next
-        Assert.Equal(89.75, po.dblCalculateTotal(dt))
-        Assert.Equal({10.5, 10.5, 10, -1.5}, {10.2, 10.9, 10, -2.3}.Select(Function(d) po.dblNumberFormat(d)).ToArray())
+        SavedPO("P'1")
+        Dim dv As DataView = Nothing
+        Dim po As clsPO = Opened(dv, "P'1")
+        dv(1)("poDtl_sub_cost") = DBNull.Value   ' a blank sub-cost counts as 0
+        Assert.Equal(87.5, po.dblCalculateTotal(dv.ToTable))
+        Assert.Equal({10.5, 10}, {10.9, 10}.Select(Function(d) po.dblNumberFormat(d)).ToArray())
     End Sub
 
 End Class

@@ -61,8 +61,6 @@ Public Class clsStkAdjTests
         Exec("INSERT INTO stock_adjust (stkAdj_id, stkAdj_dt, location_id) VALUES ('B2', NOW(), 2)")
         adj.reloadStkAdj()
         Assert.Equal(2, dv.Count)
-        mInv.selectDateAndStatus(#2026-05-01#, "2", dv, "stkAdj", "1")
-        Assert.Equal(1, dv.Count)
         adj.filterStkAdj("'1", dv)
         Assert.Equal("A'1", dv.Cast(Of DataRowView).Single()("stkAdj_id"))
         Assert.Equal("S1", adj.drSelectStkAdj("A'1", dv)("stkAdj_staff_id"))

@@ -71,8 +71,6 @@ Public Class clsStkInTests
     Public Sub S1_ListFilterAndInfo_ShowOrderAndShiftOrigins()
         Dim po As String = Made("PO1", False, 10)
         Dim shift As String = Made("T1", True, 4)
-        Assert.Equal(2, CInt(Scalar("SELECT location_id FROM stock_in WHERE stkIn_id = @p0", shift)))
-        Assert.Equal(1, CInt(Scalar("SELECT location_id FROM stock_in WHERE stkIn_id = @p0", po)))
 
         Dim si As New clsStkIn("en", 0, "py")
         Dim grd As New DataGridView

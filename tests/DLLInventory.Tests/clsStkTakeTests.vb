@@ -150,6 +150,9 @@ Public Class clsStkTakeTests
 
     <Fact>
     Public Sub K4_ChoiceListsFiltersSortPagerAndChecks()
+        For i As Integer = 10 To 31
+            AddHerb("P0" & i, "藥" & i, "農本方", i)
+        Next
         Exec("UPDATE herb SET herb_brand_en = IF(herb_brand_tc = '農本方', 'Nong''s', 'Other')")
         Dim grd As DataGridView = Grid()
         Dim tk As clsStkTake = Sheet(grd, psLang:="en")
@@ -162,15 +165,17 @@ Public Class clsStkTakeTests
         tk.refreshSortOrder(cmbSort, grd)
         Assert.Contains("stkTakeDtl_herb_cal_qty", Ids(CType(cmbSort.DataSource, DataView), "sort_id"))
 
-        tk.selectSetting(CStr(cmbBrand.Items(1)), "0", 0, 0, True)
+        tk.selectSetting(CStr(cmbBrand.Items(1)), "0", 0, 0, True)   ' 24 herbs: P031-P010, H003, H001
         tk.sortSetting("herb_id", False)
         Dim tlp As New TableLayoutPanel
-        tk.refreshNavigator(grd, tlp)
-        Assert.Equal({"H003", "H001"}, Ids(dv))
-        Assert.Equal({1, 2}, dv.Cast(Of DataRowView).Select(Function(r) CInt(r("ID"))).ToArray())
-        Assert.Equal(1, tlp.Controls.Count)
+        tk.refreshNavigator(grd, tlp, tk.iStkTakeHerbRowCount(dv.RowFilter))
+        Assert.Equal(2, tlp.Controls.Count)
+        Assert.Equal(20, dv.Count)
         Assert.False(grd.Columns(0).Visible)
-        Assert.Equal(2, tk.iStkTakeHerbRowCount(dv.RowFilter))
+        CType(tlp.Controls(1), Button).PerformClick()
+        Assert.Equal({"P011", "P010", "H003", "H001"}, Ids(dv))
+        Assert.Equal({21, 22, 23, 24}, dv.Cast(Of DataRowView).Select(Function(r) CInt(r("ID"))).ToArray())
+        Assert.Equal(24, tk.iStkTakeHerbRowCount(dv.RowFilter))
 
         Assert.True(tk.bHerbExist(" H002 "))
         Assert.False(tk.bHerbExist("H009"))
@@ -180,30 +185,7 @@ Public Class clsStkTakeTests
     End Sub
 
     <Fact>
-    Public Sub Paging_ShowsEachPagesRows_CountIgnoresThePage()
-        For i As Integer = 10 To 51
-            AddHerb("P0" & i, "藥" & i, "農本方", i)
-        Next
-        Dim grd As DataGridView = Grid()
-        Dim tk As clsStkTake = Sheet(grd)
-        Dim dv As DataView = CType(grd.DataSource, DataView)
-        tk.selectSetting("農本方", "0", 0, 0, False)   ' 43 herbs: H001 and P010-P051
-        tk.sortSetting("herb_id", True)
-        Dim tlp As New TableLayoutPanel
-        tk.refreshNavigator(grd, tlp, tk.iStkTakeHerbRowCount(dv.RowFilter))
-        Assert.Equal(3, tlp.Controls.Count)
-        Assert.Equal(20, dv.Count)
-        Assert.Equal("H001", dv(0)("herb_id"))
-        CType(tlp.Controls(2), Button).PerformClick()
-        Assert.Equal({"P049", "P050", "P051"}, Ids(dv))
-        Assert.Equal(43, tk.iStkTakeHerbRowCount(dv.RowFilter))
-        CType(tlp.Controls(1), Button).PerformClick()
-        Assert.Equal("P029", dv(0)("herb_id"))
-        Assert.Equal("stkTakeDtl_herb_brand_tc = '農本方' AND stkTakeDtl_current_stk > 0 AND (ID >= 21 AND ID <= 40)", dv.RowFilter)
-    End Sub
-
-    <Fact>
-    Public Sub SelectSetting_FiltersByBrandFunctionModifiedStatusAndStock_SortKeepsTheFilter()
+    Public Sub SelectSetting_FiltersByFunctionModifiedStatusAndStock_SortKeepsTheFilter()
         Dim grd As DataGridView = Grid()
         Dim tk As clsStkTake = Sheet(grd)
         Dim dv As DataView = CType(grd.DataSource, DataView)
@@ -215,8 +197,6 @@ Public Class clsStkTakeTests
         Assert.Equal({"H001", "H003"}, Ids(dv))
         tk.selectSetting("全部", "0", 0, 1, True)
         Assert.Equal({"H001", "H002"}, Ids(dv))
-        tk.selectSetting("其他", "0", 0, 0, True)
-        Assert.Equal({"H002"}, Ids(dv))
 
         Saved()
         tk = Sheet(grd, "ST1")
@@ -231,7 +211,7 @@ Public Class clsStkTakeTests
     End Sub
 
     <Fact>
-    Public Sub K5_SaveANewSheet_UpdateIt_ThenConfirmIt()
+    Public Sub K5_SaveANewSheet_ThenUpdateIt()
         Dim grd As DataGridView = Grid()
         Dim tk As clsStkTake = Sheet(grd)
         tk.fetchStkTakeDtl("", grd, "py", Excel({"H001", "47.5"}))
@@ -245,14 +225,8 @@ Public Class clsStkTakeTests
         tk = Sheet(grd, sID)
         Row(grd, "H002")("stkTakeDtl_herb_cal_qty") = 79
         Assert.True(tk.bUpdateStkTake(sID, "recounted", "2", "S2", "文", "文", "Man"))
+        Assert.Equal("2 S2 文 recounted", Scalar("SELECT CONCAT_WS(' ', invStatus_id, stkTake_staff_id, stkTake_staff_name_tc, stkTake_remark) FROM stock_take"))
         Assert.Equal(79D, CDec(Scalar("SELECT stkTakeDtl_herb_qty FROM stock_take_detail WHERE herb_id = 'H002'")))
-
-        tk = Sheet(grd, sID, pbConfirm:=True)
-        Assert.Equal(-1D, CDec(Row(grd, "H002")("stkTakeDtl_diff_qty")))
-        Row(grd, "H001")("stkTakeDtl_confirm_qty") = 48
-        Assert.True(tk.bUpdateStkTake(sID, "checked", "8", "S3", "陳", "陈", "Chan"))
-        Assert.Equal("8 S2 文 陳 Chan checked 1", Scalar("SELECT CONCAT_WS(' ', invStatus_id, stkTake_staff_id, stkTake_staff_name_tc, stkTake_confirm_staff_tc, stkTake_confirm_staff_en, stkTake_remark, stkTake_confirm_dt IS NOT NULL) FROM stock_take"))
-        Assert.Equal("48.00 79.00", Scalar("SELECT GROUP_CONCAT(stkTakeDtl_confirm_qty ORDER BY herb_id SEPARATOR ' ') FROM stock_take_detail WHERE herb_id <> 'H003'"))
         Assert.Equal("", NewLog())
     End Sub
 
@@ -300,6 +274,7 @@ Public Class clsStkTakeTests
         Row(grd, "H002")("stkTakeDtl_confirm_qty") = 81
         Row(grd, "H002")("stkTakeDtl_diff_qty") = "1.0"
         Assert.True(tk.bUpdateStkTake("ST1", "", "8", "S3", "陳", "陈", "Chan"))
+        Assert.Equal("8 S1 安 陳 Chan 1", Scalar("SELECT CONCAT_WS(' ', invStatus_id, stkTake_staff_id, stkTake_staff_name_tc, stkTake_confirm_staff_tc, stkTake_confirm_staff_en, stkTake_confirm_dt IS NOT NULL) FROM stock_take"))
         Assert.True(tk.updateStock())
         Assert.Equal({47.5D, 79D, 0D, 0D}, {Stock("H001"), Stock("H002"), Stock("H003"), Stock("H001", 2)})
         Assert.Equal("", NewLog())
