@@ -15,14 +15,14 @@ Public Class clsStkAdjTests
     End Sub
 
     ''' <summary>
-    ''' A pending adjustment of location 1 with a line of H001 (-3, reason "破損") and one of H002.
+    ''' A pending adjustment A'1 of location 1 with a line of H001 (-3, reason "破損") and one of H002.
     ''' </summary>
-    Private Sub SavedAdj(Optional ByVal psID As String = "A'1")
+    Private Sub SavedAdj()
         Exec("INSERT INTO stock_adjust (stkAdj_id, stkAdj_dt, location_id, stkAdj_staff_id, stkAdj_staff_name_tc, stkAdj_remark)" &
-             " VALUES (@p0, '2026-05-04 10:00', 1, 'S1', '陳大文', '月結')", psID)
+             " VALUES (@p0, '2026-05-04 10:00', 1, 'S1', '陳大文', '月結')", "A'1")
         Exec("INSERT INTO stock_adjust_detail (stkAdj_id, herb_id, stkAdjDtl_herb_name_tc, stkAdjDtl_current_stk, stkAdjDtl_herb_qty," &
              " stkAdjDtl_confirm_qty, stkAdjDtl_adj_qty, stkAdjDtl_herb_unit_tc, stkAdjDtl_reason)" &
-             " VALUES (@p0, 'H001', '當歸', 50, -3, -3, 47, '克', '破損'), (@p0, 'H002', '黃芪', 80, 2, 2, 82, '克', '多出')", psID)
+             " VALUES (@p0, 'H001', '當歸', 50, -3, -3, 47, '克', '破損'), (@p0, 'H002', '黃芪', 80, 2, 2, 82, '克', '多出')", "A'1")
     End Sub
 
     ''' <summary>

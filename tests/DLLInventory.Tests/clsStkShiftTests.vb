@@ -52,17 +52,17 @@ Public Class clsStkShiftTests
     End Function
 
     ''' <summary>
-    ''' A pending shift saved through the form: H001 batch B1 x 3 and H001 by hand x 1.
+    ''' A pending shift T'1 saved through the form: H001 batch B1 x 3 and H001 by hand x 1.
     ''' </summary>
-    Private Function Saved(Optional ByVal psID As String = "T1") As String
+    Private Function Saved() As String
         Dim dv As DataView = Nothing
         Dim sh As clsStkShift = Opened(dv)
         Add(sh, dv, "H001", 3, "B1")
         sh.addHerb(mInv.drSelectHerb("H001"), dv)
         Using New MsgBoxes
-            Assert.True(sh.bInsertStkShift(New TextBox With {.Text = psID}, "月結", "2", "S1", "staff", "陳大文", "陈大文", "Chan"))
+            Assert.True(sh.bInsertStkShift(New TextBox With {.Text = "T'1"}, "月結", "2", "S1", "staff", "陳大文", "陈大文", "Chan"))
         End Using
-        Return psID
+        Return "T'1"
     End Function
 
     <Fact>
@@ -73,7 +73,7 @@ Public Class clsStkShiftTests
         sh.refreshStkShift(grd)
         Dim dv As DataView = CType(grd.DataSource, DataView)
         Assert.Equal("Destination", grd.Columns("stkShift_location_name").HeaderText)
-        Assert.Equal({"T1", "Chan", "分店", "2", "Pending", "1"},
+        Assert.Equal({"T'1", "Chan", "分店", "2", "Pending", "1"},
                      {dv(0)("stkShift_id"), dv(0)("stkShift_staff_name_en"), dv(0)("stkShift_location_name"), dv(0)("stkShift_location_id").ToString,
                       dv(0)("invStatus_name_en"), dv(0)("location_id").ToString})
 
@@ -82,11 +82,11 @@ Public Class clsStkShiftTests
         Assert.Equal(2, dv.Count)
         sh.filterStkShift("X", dv)
         Assert.Equal("X2", dv.Cast(Of DataRowView).Single()("stkShift_id"))
-        Assert.Equal("Chan", sh.drSelectStkShift("T1", dv)("stkShift_staff_name_en"))
+        Assert.Equal("Chan", sh.drSelectStkShift("T'1", dv)("stkShift_staff_name_en"))
         Assert.Equal(DBNull.Value, sh.drSelectStkShift("none", dv)("stkShift_id"))
         Dim txtID As New TextBox, txtRemark As New TextBox
-        sh.fetchStkShiftInfo("T1", txtID, txtRemark)
-        Assert.Equal({"T1", "月結"}, {txtID.Text, txtRemark.Text})
+        sh.fetchStkShiftInfo("T'1", txtID, txtRemark)
+        Assert.Equal({"T'1", "月結"}, {txtID.Text, txtRemark.Text})
 
         Assert.Equal({"2:分店"}, sh.dvFetchLocation("1").Cast(Of DataRowView).Select(Function(r) r("location_id") & ":" & r("location_name")).ToArray())
         NoNewErrors()
@@ -201,7 +201,7 @@ Public Class clsStkShiftTests
             Assert.True(sh.bUpdateStkShift(id, "", "8", "S3", "staff3", "張", "张", "Cheung"))
             sh.bInsertStkIn("S3", "staff3", "分店")
         End Using
-        Assert.Equal("2|T1|2|分店|S3|陳大文|2", Scalar("SELECT CONCAT_WS('|', location_id, stkShift_id, stkShift_location_id, stkShift_location_name, stkIn_staff_id," &
+        Assert.Equal("2|T'1|2|分店|S3|陳大文|2", Scalar("SELECT CONCAT_WS('|', location_id, stkShift_id, stkShift_location_id, stkShift_location_name, stkIn_staff_id," &
                                                        " stkIn_staff_name_tc, invStatus_id) FROM stock_in WHERE po_id IS NULL"))
         Assert.Equal("H001|B1|3.00|0.00|瓶|2027-12-31|500.00|V3", Scalar("SELECT CONCAT_WS('|', herb_id, stkInDtl_batch_no, stkInDtl_po_qty, stkInDtl_confirm_qty," &
                                                                           " stkInDtl_po_unit_tc, stkInDtl_expiry_date, stkInDtl_weight, stkInDtl_version) FROM stock_in_detail"))
