@@ -83,7 +83,7 @@ CREATE TABLE general_setting (
 );
 INSERT INTO general_setting (genSet_name, genSet_val) VALUES
   ('inv_autocal_granule_minstk', '100'), ('inv_autocal_herbal_minstk', '100'),
-  ('inv_autocal_granule_month', '30'), ('inv_autocal_herbal_month', '30'),
+  ('inv_autocal_granule_month', '1'), ('inv_autocal_herbal_month', '1'),
   ('inv_suggest_qty_granule_avg_month', '3'), ('inv_suggest_qty_herbal_avg_month', '3'),
   ('inv_suggest_qty_granule_avg_addition', '0'), ('inv_suggest_qty_herbal_avg_addition', '0');
 

@@ -1052,11 +1052,9 @@ Public Class clsInv
         If piCalMethod = 1 Then
             iGranule_Month = pdtGenSetting.Select("genSet_name = 'inv_autocal_granule_month'")(0)("genSet_val")
             iHerbal_Month = pdtGenSetting.Select("genSet_name = 'inv_autocal_herbal_month'")(0)("genSet_val")
-            ' With method 1 the setting value is counted in days back from today. With method
-            ' 2 (further down) it is counted in months. For example, a value of 30 reaches
-            ' back 30 days under method 1 but 30 months under method 2.
-            dtGranule_StartDate = Now.Date.AddDays(iGranule_Month * -1)
-            dtHerbal_StartDate = Now.Date.AddDays(iHerbal_Month * -1)
+            ' Under both methods the setting value is counted in months back from today.
+            dtGranule_StartDate = Now.Date.AddMonths(iGranule_Month * -1)
+            dtHerbal_StartDate = Now.Date.AddMonths(iHerbal_Month * -1)
         ElseIf piCalMethod = 2 Then
             iGranule_Month = pdtGenSetting.Select("genSet_name = 'inv_suggest_qty_granule_avg_month'")(0)("genSet_val")
             iHerbal_Month = pdtGenSetting.Select("genSet_name = 'inv_suggest_qty_herbal_avg_month'")(0)("genSet_val")

@@ -640,7 +640,7 @@ Public Class clsPO
                         End Select
                     End If
                 Else
-                    If dbPOHerb.DataTable.Rows.Count > 0 AndAlso
+                    If dbPOHerb.DataView.Count > 0 AndAlso
                         pdrHerb.Item("herb_brand_tc").ToString.Trim <> dbPOHerb.DataView(dbPOHerb.DataView.Count - 1).Item("poDtl_herb_brand_tc").ToString.Trim Then
                         Select Case msLang
                             Case "tc" : MsgBox("不可加入其他品牌藥物", MsgBoxStyle.Exclamation, "提示")

@@ -798,7 +798,7 @@ Public Class clsStkIn
                     ' A line with the same item, batch and expiry takes repeated scans of one
                     ' batch. In PO mode, a single line of this item with zero received quantity
                     ' also counts, so the scan fills that line instead of adding a new one.
-                    If dbStkInHerb.DataTable.Select("stkInDtl_batch_no = '" & psInputValue(getDynBarValue("batch_no")).Trim & "' AND stkInDtl_expiry_date = '" & DateTime.ParseExact(psInputValue(getDynBarValue("expiry_date")), getDynBarValue("expiry_date_format"), thiscultureinfo).ToString("yyyy/MM/dd") & "' AND herb_id = '" & pdrHerb("herb_id").ToString & "'").Length >= 1 Or (bIsPO AndAlso dbStkInHerb.DataTable.Select("stkInDtl_herb_qty = 0 and herb_id = '" & pdrHerb("herb_id").ToString & "'").Length = 1) Then
+                    If dbStkInHerb.DataTable.Select("stkInDtl_batch_no = '" & psInputValue(getDynBarValue("batch_no")).Trim & "' AND stkInDtl_expiry_date = '" & If(psInputValue(getDynBarValue("expiry_date")) <> "", DateTime.ParseExact(psInputValue(getDynBarValue("expiry_date")), getDynBarValue("expiry_date_format"), thiscultureinfo).ToString("yyyy/MM/dd"), "") & "' AND herb_id = '" & pdrHerb("herb_id").ToString & "'").Length >= 1 Or (bIsPO AndAlso dbStkInHerb.DataTable.Select("stkInDtl_herb_qty = 0 and herb_id = '" & pdrHerb("herb_id").ToString & "'").Length = 1) Then
                         For i As Integer = 0 To pdv.Count - 1
                             With pdv.Item(i)
                                 ' VB gives AndAlso higher precedence than Or, so this reads as (PO
@@ -807,7 +807,7 @@ Public Class clsStkIn
                                 ' batch and expiry side, including ParseExact, runs even when the
                                 ' PO side is already true. Only the first matching line is
                                 ' updated, because of Exit For.
-                                If bIsPO AndAlso .Item("stkInDtl_herb_qty") = 0 AndAlso .Item("herb_id") = pdrHerb("herb_id").ToString Or Not IsDBNull(.Item("stkInDtl_expiry_date")) AndAlso (.Item("herb_id").ToString = pdrHerb("herb_id").ToString And .Item("stkInDtl_batch_no").ToString = psInputValue(getDynBarValue("batch_no")).Trim And .Item("stkInDtl_expiry_date") = DateTime.ParseExact(psInputValue(getDynBarValue("expiry_date")), getDynBarValue("expiry_date_format"), thiscultureinfo).ToString("yyyy/MM/dd")) Then
+                                If bIsPO AndAlso .Item("stkInDtl_herb_qty") = 0 AndAlso .Item("herb_id") = pdrHerb("herb_id").ToString Or Not IsDBNull(.Item("stkInDtl_expiry_date")) AndAlso (.Item("herb_id").ToString = pdrHerb("herb_id").ToString And .Item("stkInDtl_batch_no").ToString = psInputValue(getDynBarValue("batch_no")).Trim And .Item("stkInDtl_expiry_date") = If(psInputValue(getDynBarValue("expiry_date")) <> "", DateTime.ParseExact(psInputValue(getDynBarValue("expiry_date")), getDynBarValue("expiry_date_format"), thiscultureinfo).ToString("yyyy/MM/dd"), "")) Then
                                     ' In confirm mode the received quantity stays fixed and only
                                     ' the confirmed quantity grows. This matches the read-only
                                     ' received column set in fetchStkInDtl.

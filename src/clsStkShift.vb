@@ -728,9 +728,9 @@ Public Class clsStkShift
                     If psInputValue IsNot Nothing Then
                         ' The expiry date is parsed with the format stored in dtBarcode and the
                         ' invariant culture, then rewritten as yyyy/MM/dd, the form kept on lines,
-                        ' so like strings are compared. This parse has no empty check: a scan with
-                        ' no expiry field throws here, and nothing is added.
-                        Dim drExistHerb() As DataRow = dbStkShiftHerb.DataTable.Select("stkShiftDtl_batch_no = '" & psInputValue(getDynBarValue("batch_no")).Trim & "' AND stkShiftDtl_expiry_date = '" & Date.ParseExact(psInputValue(getDynBarValue("expiry_date")), getDynBarValue("expiry_date_format"), invC).ToString("yyyy/MM/dd") & "' AND herb_id = '" & pdrHerb("herb_id").ToString & "'")
+                        ' so like strings are compared. A scan with no expiry field matches no line
+                        ' and starts a line of its own.
+                        Dim drExistHerb() As DataRow = dbStkShiftHerb.DataTable.Select("stkShiftDtl_batch_no = '" & psInputValue(getDynBarValue("batch_no")).Trim & "' AND stkShiftDtl_expiry_date = '" & If(Not psInputValue(getDynBarValue("expiry_date")) = "", Date.ParseExact(psInputValue(getDynBarValue("expiry_date")), getDynBarValue("expiry_date_format"), invC).ToString("yyyy/MM/dd"), "") & "' AND herb_id = '" & pdrHerb("herb_id").ToString & "'")
                         If drExistHerb.Length >= 1 Then
                             For intRow As Integer = 0 To pdv.Count - 1
                                 With pdv(intRow)

@@ -367,17 +367,18 @@ Public Class clsStkTake
                         Dim sHerbID As String = pdtExcel.Rows(i)(0).ToString
                         Dim sStkQty As String = pdtExcel.Rows(i)(5).ToString
 
-                        If dbStkTakeHerb.DataTable.Select("herb_id = '" & sHerbID & "'").Length > 0 Then
-                            dbStkTakeHerb.DataTable.Select("herb_id = '" & sHerbID & "'")(0).Item("stkTakeDtl_herb_cal_qty") = sStkQty
-                            ' Variance is the counted quantity minus system stock, stored as
-                            ' one-decimal text. A count of 12.5 against stock of 10 gives "2.5",
-                            ' and 8 against 10 gives "-2.0". A non-numeric or empty count in
-                            ' column 5 makes CDbl throw, which goes to the Catch and skips all
-                            ' remaining spreadsheet rows.
-                            dbStkTakeHerb.DataTable.Select("herb_id = '" & sHerbID & "'")(0).Item("stkTakeDtl_diff_qty") = Format(CDbl(dbStkTakeHerb.DataTable.Select("herb_id = '" & sHerbID & "'")(0).Item("stkTakeDtl_herb_cal_qty") - dbStkTakeHerb.DataTable.Select("herb_id = '" & sHerbID & "'")(0).Item("stkTakeDtl_current_stk")), "0.0")
-                            ' The confirm quantity starts equal to the imported count, so any line
-                            ' a reviewer leaves untouched confirms the imported figure.
-                            dbStkTakeHerb.DataTable.Select("herb_id = '" & sHerbID & "'")(0).Item("stkTakeDtl_confirm_qty") = Format(CDbl(dbStkTakeHerb.DataTable.Select("herb_id = '" & sHerbID & "'")(0).Item("stkTakeDtl_herb_cal_qty")), "0.0")
+                        If dbStkTakeHerb.DataTable.Select("herb_id = '" & sHerbID.Replace("'", "''") & "'").Length > 0 Then
+                            ' An empty or non-numeric count in column 5 leaves the line as it is.
+                            If IsNumeric(sStkQty) Then
+                                dbStkTakeHerb.DataTable.Select("herb_id = '" & sHerbID.Replace("'", "''") & "'")(0).Item("stkTakeDtl_herb_cal_qty") = sStkQty
+                                ' Variance is the counted quantity minus system stock, stored as
+                                ' one-decimal text. A count of 12.5 against stock of 10 gives "2.5",
+                                ' and 8 against 10 gives "-2.0".
+                                dbStkTakeHerb.DataTable.Select("herb_id = '" & sHerbID.Replace("'", "''") & "'")(0).Item("stkTakeDtl_diff_qty") = Format(CDbl(dbStkTakeHerb.DataTable.Select("herb_id = '" & sHerbID.Replace("'", "''") & "'")(0).Item("stkTakeDtl_herb_cal_qty") - dbStkTakeHerb.DataTable.Select("herb_id = '" & sHerbID.Replace("'", "''") & "'")(0).Item("stkTakeDtl_current_stk")), "0.0")
+                                ' The confirm quantity starts equal to the imported count, so any line
+                                ' a reviewer leaves untouched confirms the imported figure.
+                                dbStkTakeHerb.DataTable.Select("herb_id = '" & sHerbID.Replace("'", "''") & "'")(0).Item("stkTakeDtl_confirm_qty") = Format(CDbl(dbStkTakeHerb.DataTable.Select("herb_id = '" & sHerbID.Replace("'", "''") & "'")(0).Item("stkTakeDtl_herb_cal_qty")), "0.0")
+                            End If
                         Else
                             ' Unknown IDs are collected and reported together in one message after
                             ' the loop, and the import carries on past them.

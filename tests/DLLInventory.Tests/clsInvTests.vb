@@ -6,7 +6,7 @@ Public Class clsInvTests
 
     Public Sub New()
         Reset("herb", "current_stock", "herb_cost", "purchase_order", "dispense", "dispense_detail", "registration")
-        Exec("UPDATE general_setting SET genSet_val = CASE WHEN genSet_name LIKE '%minstk' THEN '100' WHEN genSet_name LIKE 'inv_autocal%' THEN '30' ELSE '3' END")
+        Exec("UPDATE general_setting SET genSet_val = CASE WHEN genSet_name LIKE '%minstk' THEN '100' WHEN genSet_name LIKE 'inv_autocal%' THEN '1' ELSE '3' END")
         AddHerb("H001", "當歸", "農本方", 50, pdWeight:=500, pdMinStk:=60, pdOtherStock:=70, psBarcode:="4891234")
         AddHerb("H002", "黃芪", "其他", 80, pdWeight:=100, pdMinStk:=10)
     End Sub
@@ -210,11 +210,13 @@ Public Class clsInvTests
     End Sub
 
     <Fact>
-    Public Sub UsageWindows_Method1CountsDays_Method2CountsMonths()
+    Public Sub UsageWindows_BothMethodsCountMonths()
         Dispensed("H002", 0, 300, "克", piDaysAgo:=40)
         Dim inv As New clsInv("tc", 0)
-        Assert.False(inv.bCheckInsufficientStock(1, "1")) ' 40 days back is outside 30 days
+        Assert.False(inv.bCheckInsufficientStock(1, "1")) ' 40 days back is outside 1 month
         Assert.True(inv.bCheckInsufficientStock(2, "1"))  ' but inside 3 months: 80 below 100
+        Exec("UPDATE registration SET reg_start_time = @p0", Now.Date.AddDays(-20))
+        Assert.True(inv.bCheckInsufficientStock(1, "1"))  ' 20 days back is inside 1 month
     End Sub
 
     <Fact>

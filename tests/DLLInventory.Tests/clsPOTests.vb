@@ -174,6 +174,12 @@ Public Class clsPOTests
         Next
         Assert.Equal({"H001:15/15", "H002:0/0", "H004:0/0"}, Shown(dv))
         Assert.Equal("187.50", CDec(dv(0)("poDtl_sub_cost")).ToString("0.00"))
+        ' A loaded order whose lines are all removed takes a herb again.
+        SavedPO("P1")
+        po = Opened(dv, "P1")
+        po.removeHerb(0) : po.removeHerb(0)
+        Add(po, dv, "H001", 1, dt)
+        Assert.Equal({"H001:15/15"}, Shown(dv))
 
         ' Mode 2, from the usage row's stock and weight and the settings of the herb's type:
         ' granule H001: 320 / 3 / 10 = 10.67 -> 10.5, + 2, - 45 / 10 = 4.5 -> 8;

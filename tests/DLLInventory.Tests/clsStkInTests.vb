@@ -57,8 +57,9 @@ Public Class clsStkInTests
         Return si
     End Function
 
-    Private Sub Scan(ByVal si As clsStkIn, ByVal psHerb As String, ByVal psBatch As String, ByVal pdQty As Double, Optional ByVal pbPO As Boolean = False)
-        Dim code As String = psHerb & "," & psBatch & ",20271231,500,2,BT7,CN,V3"
+    Private Sub Scan(ByVal si As clsStkIn, ByVal psHerb As String, ByVal psBatch As String, ByVal pdQty As Double, Optional ByVal pbPO As Boolean = False,
+                     Optional ByVal psExpiry As String = "20271231")
+        Dim code As String = psHerb & "," & psBatch & "," & psExpiry & ",500,2,BT7,CN,V3"
         si.addHerb(Herb(psHerb), si.StkInHerb, pdQty, Barcodes(), code.Split(","c), pbPO, code)
     End Sub
 
@@ -125,19 +126,21 @@ Public Class clsStkInTests
         Scan(si, "H001", "B1", 2)
         Scan(si, "H001", "B2", 1)
         si.addHerb(Herb("H001"), dv, 1, Barcodes())
+        Scan(si, "H001", "B3", 2, psExpiry:="")
         si.addHerb(Herb("H002"), dv, 4, Barcodes())
-        Assert.Equal({"H001::6", "H001:B1:3", "H001:B2:1", "H002::4"},
+        Assert.Equal({"H001::6", "H001:B1:3", "H001:B2:1", "H001:B3:2", "H002::4"},
                      dv.Cast(Of DataRowView).Select(Function(r) r("herb_id") & ":" & r("stkInDtl_batch_no").ToString & ":" & CDec(r("stkInDtl_herb_qty")).ToString("0.#")).ToArray())
         With dv(1)
             Assert.Equal({"2027/12/31", "500", "2", "BT7", "CN", "V3", "H001,B1,20271231,500,2,BT7,CN,V3", "7.50"},
                          {.Item("stkInDtl_expiry_date"), CDec(.Item("stkInDtl_weight")).ToString("0"), CDec(.Item("stkInDtl_ratio")).ToString("0"), .Item("stkInDtl_bottle_id"),
                           .Item("stkInDtl_country"), .Item("stkInDtl_version"), .Item("stkInDtl_barcode"), CDec(.Item("stkInDtl_sub_cost")).ToString("0.00")})
         End With
+        Assert.Equal(DBNull.Value, dv(3)("stkInDtl_expiry_date"))
         Assert.False(si.bShowPOQty(dv))
         Assert.False(grd.Columns("stkInDtl_po_qty").Visible)
 
-        si.removeHerb(3)
-        Assert.Equal(3, dv.Count)
+        si.removeHerb(4)
+        Assert.Equal(4, dv.Count)
         Assert.Equal("", NewLog())
     End Sub
 

@@ -122,9 +122,10 @@ Public Class clsStkShiftTests
         Dim sh As clsStkShift = Opened(dv, pgrd:=grd)
         Add(sh, dv, "H001", 2, "B1")
         Add(sh, dv, "H001", 2)
+        Add(sh, dv, "H001", 1, "B2", "")
         Assert.True(sh.addHerb(mInv.drSelectHerb("H002"), dv))
-        ' 10.3 units of H001, 4 of them shifted: 6.3 left, shown as 6.5 on every H001 line.
-        Assert.Equal({"H001:B1:2/2:6.5", "H001::2/2:6.5", "H002::1/1:1"}, Shown(dv))
+        ' 10.3 units of H001, 5 of them shifted: 5.3 left, shown as 5.5 on every H001 line.
+        Assert.Equal({"H001:B1:2/2:5.5", "H001::2/2:5.5", "H001:B2:1/1:5.5", "H002::1/1:1"}, Shown(dv))
         With dv(0)
             Assert.Equal({"2027/12/31", "500", "2", "BT7", "CN", "H001,B1,20271231,500,2,BT7,CN,V3", "10.5", "瓶"},
                          {.Item("stkShiftDtl_expiry_date"), CDec(.Item("stkShiftDtl_weight")).ToString("0"), CDec(.Item("stkShiftDtl_ratio")).ToString("0"),
@@ -134,8 +135,8 @@ Public Class clsStkShiftTests
         Assert.False(grd.Columns("stkShiftDtl_herb_qty").ReadOnly)
         Assert.False(grd.Columns("stkShiftDtl_confirm_qty").Visible)
 
-        sh.removeHerb(mInv.drSelectHerb("H002"), dv, 2)
-        Assert.Equal({"H001:B1:2/2:6.5", "H001::2/2:6.5"}, Shown(dv))
+        sh.removeHerb(mInv.drSelectHerb("H002"), dv, 3)
+        Assert.Equal({"H001:B1:2/2:5.5", "H001::2/2:5.5", "H001:B2:1/1:5.5"}, Shown(dv))
         NoNewErrors()
     End Sub
 

@@ -138,14 +138,16 @@ Public Class clsStkTakeTests
     End Sub
 
     <Fact>
-    Public Sub Import_UnknownIdsReportedInOneMessage_KnownOnesStillCounted()
+    Public Sub Import_UnknownIdsReportedInOneMessage_KnownOnesStillCounted_AnEmptyCountSkipped()
         Dim grd As DataGridView = Grid()
         Dim tk As clsStkTake = Sheet(grd, psLang:="en")
         Using boxes As New MsgBoxes
-            tk.fetchStkTakeDtl("", grd, "py", Excel({"X1", "1"}, {"H002", "81"}, {"X2", "2"}))
+            tk.fetchStkTakeDtl("", grd, "py", Excel({"X1", "1"}, {"H001", ""}, {"H002", "81"}, {"X2", "2"}))
             Assert.Equal({"No such Herb: X1" & vbNewLine & "X2" & vbNewLine}, boxes.Texts)
         End Using
         Assert.Equal(1D, CDec(Row(grd, "H002")("stkTakeDtl_diff_qty")))
+        Assert.Equal(50D, CDec(Row(grd, "H001")("stkTakeDtl_herb_cal_qty")))
+        Assert.Equal("", NewLog())
     End Sub
 
     <Fact>
