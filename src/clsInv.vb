@@ -517,11 +517,12 @@ Public Class clsInv
                 End If
             End If
 
-            ' Only the text from the last "AND" of the current filter is carried over. It is
-            ' appended straight after the brand clause's closing bracket, so it must start
-            ' with AND.
-            If pdv.RowFilter.IndexOf("currentStk_herb_stk") > -1 Then sStatus = pdv.RowFilter.Substring(pdv.RowFilter.LastIndexOf("AND"))
+            ' The low-stock conditions of the current filter are carried over, from the "AND"
+            ' before currentStk_herb_stk on. They are appended straight after the brand
+            ' clause's closing bracket, so they must start with AND.
+            If pdv.RowFilter.IndexOf("currentStk_herb_stk") > -1 Then sStatus = pdv.RowFilter.Substring(pdv.RowFilter.LastIndexOf("AND", pdv.RowFilter.IndexOf("currentStk_herb_stk")))
 
+            psKeyWord = psKeyWord.Replace("'", "''")
             ' An empty keyword leaves only the brand clause.
             If Not psKeyWord = "" Then
                 sExpression = "(herb_id = '" & psKeyWord & "' OR herb_name_tc LIKE '%" & psKeyWord & "%'  OR herb_name_sc LIKE '%" & psKeyWord & "%'  OR herb_name_en_lt LIKE '%" & psKeyWord & "%'  OR herb_name_en_py LIKE '%" & psKeyWord & "%'  "
@@ -594,7 +595,7 @@ Public Class clsInv
 
         Catch ex As Exception
             EL.errLog(ex, "")
-            Return False
+            Return ""
         End Try
 
     End Function

@@ -750,7 +750,7 @@ Public Class clsPO
             Else
                 ' In confirm mode, only lines added since the detail list was loaded may be
                 ' removed. Saved lines stay on the order.
-                If dbPOHerb.DataTable.Rows(piRowIndex).RowState <> DataRowState.Added Then
+                If dbPOHerb.DataView(piRowIndex).Row.RowState <> DataRowState.Added Then
                     Select Case msLang
                         Case "tc" : MsgBox("不可刪除藥物", MsgBoxStyle.Exclamation, "提示")
                         Case "sc" : MsgBox("不可删除药物", MsgBoxStyle.Exclamation, "提示")
@@ -1015,12 +1015,13 @@ Public Class clsPO
                                     Case DataRowState.Deleted
                                         ' A deleted row's current values cannot be read, so the
                                         ' deletion is undone long enough for deletePODtl to read
-                                        ' the line. After the delete statement succeeds the row is
-                                        ' marked deleted again, so the table still reflects the
-                                        ' removal.
+                                        ' the line. After the delete statement, whether it succeeds
+                                        ' or not, the row is marked deleted again, so the table
+                                        ' still reflects the removal.
                                         dr.RejectChanges()
 
                                         If dbPOHerb.bExNonQuery(clsSQL.deletePODtl(dr), True) = False Then
+                                            dr.Delete()
                                             Select Case msLang
                                                 Case "tc" : MsgBox("儲存失敗", MsgBoxStyle.Critical, "錯誤")
                                                 Case "sc" : MsgBox("储存失败", MsgBoxStyle.Critical, "錯誤")
@@ -1221,7 +1222,7 @@ Public Class clsPO
                 Else
                     If ptxtID.ReadOnly = False Then
                         ' A False result from bIDExist is treated as a duplicate ID.
-                        If clsInv.bIDExist("po", ptxtID.Text) = False Then
+                        If clsInv.bIDExist("po", ptxtID.Text.Trim) = False Then
                             Select Case msLang
                                 Case "tc" : MsgBox("訂單編號重複", MsgBoxStyle.Exclamation, "提示")
                                 Case "sc" : MsgBox("订单编号重复", MsgBoxStyle.Exclamation, "提示")
@@ -1316,8 +1317,8 @@ Public Class clsPO
 
             generatePOID = sID
         Catch ex As Exception
-            ' Any error gives an empty ID and is not logged here.
-            generatePOID = ""
+            ' An error goes on to bInsertPO, which logs it and saves nothing.
+            Throw
         End Try
     End Function
 

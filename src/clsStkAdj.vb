@@ -643,7 +643,7 @@ Public Class clsStkAdj
             If bConfirmMode = False Then
                 dbStkAdjHerb.DataView.Delete(piRowIndex)
             Else
-                If dbStkAdjHerb.DataTable.Rows(piRowIndex).RowState = DataRowState.Added Then
+                If dbStkAdjHerb.DataView(piRowIndex).Row.RowState = DataRowState.Added Then
                     dbStkAdjHerb.DataView.Delete(piRowIndex)
                 Else
                     Select Case msLang
@@ -855,6 +855,7 @@ Public Class clsStkAdj
                                 Case DataRowState.Deleted
                                     dr.RejectChanges()
                                     If dbStkAdjHerb.bExNonQuery(clsSQL.deleteStkAdjDtl(dr), True, "", "tcma") = False Then
+                                        dr.Delete()
                                         Select Case msLang
                                             Case "tc"
                                                 MsgBox("儲存失敗", MsgBoxStyle.Critical, "錯誤")
@@ -980,7 +981,7 @@ Public Class clsStkAdj
 
                     Return False
                 ElseIf Not ptxtID.ReadOnly Then
-                    If clsInv.bIDExist("stkAdj", ptxtID.Text) = False Then
+                    If clsInv.bIDExist("stkAdj", ptxtID.Text.Trim) = False Then
                         Select Case msLang
                             Case "tc"
                                 MsgBox("調整編號重複", MsgBoxStyle.Exclamation, "提示")
@@ -1071,7 +1072,7 @@ Public Class clsStkAdj
 
             Return sBarcode
         Catch ex As Exception
-            Return ""
+            Throw
         End Try
     End Function
 End Class

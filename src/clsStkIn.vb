@@ -1005,10 +1005,7 @@ Public Class clsStkIn
             If Not bConfirmMode Then
                 dbStkInHerb.DataView.Delete(piRowIndex)
             Else
-                ' piRowIndex is used as a view index for Delete and as a table index here. They
-                ' point at the same row only while the view shows all table rows, in table order,
-                ' with no deleted rows still in the table.
-                If dbStkInHerb.DataTable.Rows(piRowIndex).RowState = DataRowState.Added Then
+                If dbStkInHerb.DataView(piRowIndex).Row.RowState = DataRowState.Added Then
                     dbStkInHerb.DataView.Delete(piRowIndex)
                 Else
                     Select Case msLang
@@ -1233,6 +1230,7 @@ Public Class clsStkIn
                                 ' brings the row back long enough for deleteStkInDtl to read it.
                                 drRow.RejectChanges()
                                 If Not dbStkInHerb.bExNonQuery(clsSQL.deleteStkInDtl(drRow)) Then
+                                    drRow.Delete()
                                     Select Case msLang
                                         Case "tc"
                                             MsgBox("儲存失敗", MsgBoxStyle.Critical, "錯誤")
@@ -1402,7 +1400,7 @@ Public Class clsStkIn
                                 MsgBox("請輸入入庫編號", MsgBoxStyle.Exclamation, "提示")
                         End Select
                         Return False
-                    ElseIf Not ptxtID.ReadOnly AndAlso Not .bIDExist("stkIn", ptxtID.Text) Then
+                    ElseIf Not ptxtID.ReadOnly AndAlso Not .bIDExist("stkIn", ptxtID.Text.Trim) Then
                         Select Case msLang
                             Case "tc"
                                 MsgBox("入庫編號重複", MsgBoxStyle.Exclamation, "提示")
@@ -1561,8 +1559,8 @@ Public Class clsStkIn
 
     ''' <summary>
     ''' Draws candidate keys until one is not already in stock_in. It gives up after 50 redraws and
-    ''' returns the last candidate whether or not it is free. It returns an empty string on any
-    ''' error.
+    ''' returns the last candidate whether or not it is free. An error goes on to bInsertStkIn,
+    ''' which logs it and saves nothing.
     ''' </summary>
     Private Function generateStkInID() As String
         Dim db As New DLL_Connection.clsDB
@@ -1577,7 +1575,7 @@ Public Class clsStkIn
             Return sID
 
         Catch ex As Exception
-            Return ""
+            Throw
         End Try
     End Function
 

@@ -1272,7 +1272,7 @@ Public Class clsStkShift
             Else
                 ' In confirm mode only lines added during this session (RowState Added) can be
                 ' removed. Lines that were loaded from the stored transfer stay.
-                If dbStkShiftHerb.DataTable.Rows(piRowIndex).RowState <> DataRowState.Added Then
+                If dbStkShiftHerb.DataView(piRowIndex).Row.RowState <> DataRowState.Added Then
 
                     Select Case msLang
                         Case "tc"
@@ -1521,6 +1521,7 @@ Public Class clsStkShift
                             ' statement from the row, and then the row is marked deleted again.
                             drSource.RejectChanges()
                             If Not dbStkShiftHerb.bExNonQuery(clsSQL.deleteStkShiftDtl(drSource), True, "", "tcma") Then
+                                drSource.Delete()
 
                                 Select Case msLang
                                     Case "tc"
@@ -1768,7 +1769,7 @@ Public Class clsStkShift
                     End Select
                     Return False
 
-                ElseIf ptxtID.ReadOnly = False AndAlso clsInv.bIDExist("stkShift", ptxtID.Text) = False Then
+                ElseIf ptxtID.ReadOnly = False AndAlso clsInv.bIDExist("stkShift", ptxtID.Text.Trim) = False Then
 
                     ' A False result from bIDExist is treated as a duplicate ID.
                     Select Case msLang
@@ -1872,9 +1873,8 @@ Public Class clsStkShift
 
             Return sID
         Catch ex As Exception
-            ' Any exception gives an empty ID, and bInsertStkShift passes that on as the new
-            ' transfer ID.
-            Return ""
+            ' An exception goes on to bInsertStkShift, which logs it and saves nothing.
+            Throw
         End Try
     End Function
 

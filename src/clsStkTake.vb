@@ -1060,7 +1060,7 @@ Public Class clsStkTake
                 'If ID is not exist 
                 If ptxtID.ReadOnly = False Then
                     ' A False result from bIDExist is treated here as a duplicate ID.
-                    If clsInv.bIDExist("stkTake", ptxtID.Text) = False Then
+                    If clsInv.bIDExist("stkTake", ptxtID.Text.Trim) = False Then
                         Select Case msLang
                             Case "tc"
                                 MsgBox("盤點編號重複", MsgBoxStyle.Exclamation, "提示")
@@ -1113,7 +1113,7 @@ Public Class clsStkTake
             sPK = db.sGetPrimaryKey("stkTake_id", "")
             ' The key is regenerated while it already exists in stock_take, at most 50 more times,
             ' so up to 51 keys are tried. After that the last key is returned even if it is taken.
-            ' An exception returns "" without logging.
+            ' An exception goes on to bInsertStkTake, which logs it and saves nothing.
             While db.bHasPrimaryKey("stock_take", "stkTake_id", sPK) And i < 50
                 sPK = db.sGetPrimaryKey("stkTake_id", "")
                 i += 1
@@ -1121,7 +1121,7 @@ Public Class clsStkTake
 
             Return sPK
         Catch ex As Exception
-            Return ""
+            Throw
         End Try
     End Function
 
