@@ -122,10 +122,9 @@ Public Class clsStkShiftTests
         Dim sh As clsStkShift = Opened(dv, pgrd:=grd)
         Add(sh, dv, "H001", 2, "B1")
         Add(sh, dv, "H001", 2)
-        Add(sh, dv, "H001", 1, "B2", "")
         Assert.True(sh.addHerb(mInv.drSelectHerb("H002"), dv))
-        ' 10.3 units of H001, 5 of them shifted: 5.3 left, shown as 5.5 on every H001 line.
-        Assert.Equal({"H001:B1:2/2:5.5", "H001::2/2:5.5", "H001:B2:1/1:5.5", "H002::1/1:1"}, Shown(dv))
+        ' 10.3 units of H001, 4 of them shifted: 6.3 left, shown as 6.5 on every H001 line.
+        Assert.Equal({"H001:B1:2/2:6.5", "H001::2/2:6.5", "H002::1/1:1"}, Shown(dv))
         With dv(0)
             Assert.Equal({"2027/12/31", "500", "2", "BT7", "CN", "H001,B1,20271231,500,2,BT7,CN,V3", "10.5", "瓶"},
                          {.Item("stkShiftDtl_expiry_date"), CDec(.Item("stkShiftDtl_weight")).ToString("0"), CDec(.Item("stkShiftDtl_ratio")).ToString("0"),
@@ -135,8 +134,8 @@ Public Class clsStkShiftTests
         Assert.False(grd.Columns("stkShiftDtl_herb_qty").ReadOnly)
         Assert.False(grd.Columns("stkShiftDtl_confirm_qty").Visible)
 
-        sh.removeHerb(mInv.drSelectHerb("H002"), dv, 3)
-        Assert.Equal({"H001:B1:2/2:5.5", "H001::2/2:5.5", "H001:B2:1/1:5.5"}, Shown(dv))
+        sh.removeHerb(mInv.drSelectHerb("H002"), dv, 2)
+        Assert.Equal({"H001:B1:2/2:6.5", "H001::2/2:6.5"}, Shown(dv))
         NoNewErrors()
     End Sub
 
@@ -216,11 +215,12 @@ Public Class clsStkShiftTests
         Add(sh, dv, "H001", 2, "B1")
         Add(sh, dv, "H001", 1, "B1")
         Add(sh, dv, "H001", 1, "B1", "20280101")
+        Add(sh, dv, "H001", 1, "B1", "")
         Assert.True(sh.addHerb(mInv.drSelectHerb("H001"), dv))
         Assert.False(sh.addHerb(mInv.drSelectHerb("H001"), dv))
         Add(sh, dv, "H001", 0.5)
-        ' 10.3 - 6.5 = 3.8 left, shown as 3.5.
-        Assert.Equal({"H001:B1:3/3:3.5", "H001:B1:1/1:3.5", "H001::2.5/2.5:3.5"}, Shown(dv))
+        ' 10.3 - 7.5 = 2.8 left, shown as 2.5. A scan with no expiry takes a line of its own.
+        Assert.Equal({"H001:B1:3/3:2.5", "H001:B1:1/1:2.5", "H001:B1:1/1:2.5", "H001::2.5/2.5:2.5"}, Shown(dv))
         Assert.Equal("2028/01/01", dv(1)("stkShiftDtl_expiry_date"))
         NoNewErrors()
     End Sub
