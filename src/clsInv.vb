@@ -44,7 +44,7 @@ Public Class clsInv
         Try
 
             Dim i As Integer
-            For i = 0 To CInt(pgrd.ColumnCount - 1)
+            For i = 0 To pgrd.ColumnCount - 1
                 arr.Add(pgrd.Columns(i).Width)
             Next
             Return arr
@@ -65,7 +65,7 @@ Public Class clsInv
             ' count sets the columns it covers, then throws, and the error is logged.
             If parr.Count > 0 Then
                 Dim i As Integer
-                For i = 0 To CInt(pgrd.ColumnCount - 1)
+                For i = 0 To pgrd.ColumnCount - 1
                     pgrd.Columns(i).Width = CInt(parr(i))
                 Next
             End If
@@ -495,13 +495,13 @@ Public Class clsInv
                     ' as the keyword and filtering carries on.
                     Select Case msLang
                         Case "tc"
-                            MsgBox("條碼格式錯誤", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "提示")
+                            MsgBox("條碼格式錯誤", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")
                         Case "sc"
-                            MsgBox("条形码格式错误", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "提示")
+                            MsgBox("条形码格式错误", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")
                         Case "en"
-                            MsgBox("Incorrect barcode format", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "Information")
+                            MsgBox("Incorrect barcode format", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Information")
                         Case Else
-                            MsgBox("條碼格式錯誤", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "提示")
+                            MsgBox("條碼格式錯誤", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")
                     End Select
                 End If
             End If
@@ -565,13 +565,13 @@ Public Class clsInv
                 Else
                     Select Case msLang
                         Case "tc"
-                            MsgBox("條碼格式錯誤", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "提示")
+                            MsgBox("條碼格式錯誤", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")
                         Case "sc"
-                            MsgBox("条形码格式错误", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "提示")
+                            MsgBox("条形码格式错误", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")
                         Case "en"
-                            MsgBox("Incorrect barcode format", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "Information")
+                            MsgBox("Incorrect barcode format", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Information")
                         Case Else
-                            MsgBox("條碼格式錯誤", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "提示")
+                            MsgBox("條碼格式錯誤", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")
                     End Select
                 End If
             Else
@@ -729,26 +729,26 @@ Public Class clsInv
                 Else
                     Select Case msLang
                         Case "tc"
-                            MsgBox("輸入資料不是數字或小於零", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "提示")
+                            MsgBox("輸入資料不是數字或小於零", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")
                         Case "sc"
-                            MsgBox("输入资料不是数字或小於零", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "提示")
+                            MsgBox("输入资料不是数字或小於零", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")
                         Case "en"
-                            MsgBox("Invalid Input", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "Information")
+                            MsgBox("Invalid Input", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Information")
                         Case Else
-                            MsgBox("輸入資料不是數字或小於零", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "提示")
+                            MsgBox("輸入資料不是數字或小於零", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")
                     End Select
                     Return False
                 End If
             Else
                 Select Case msLang
                     Case "tc"
-                        MsgBox("輸入資料不是數字或小於零", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "提示")
+                        MsgBox("輸入資料不是數字或小於零", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")
                     Case "sc"
-                        MsgBox("输入资料不是数字或小於零", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "提示")
+                        MsgBox("输入资料不是数字或小於零", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")
                     Case "en"
-                        MsgBox("Invalid Input", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "Information")
+                        MsgBox("Invalid Input", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Information")
                     Case Else
-                        MsgBox("輸入資料不是數字或小於零", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "提示")
+                        MsgBox("輸入資料不是數字或小於零", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")
                 End Select
                 Return False
 
@@ -775,13 +775,13 @@ Public Class clsInv
             Else
                 Select Case msLang
                     Case "tc"
-                        MsgBox("輸入資料不是數字", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "提示")
+                        MsgBox("輸入資料不是數字", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")
                     Case "sc"
-                        MsgBox("输入资料不是数字", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "提示")
+                        MsgBox("输入资料不是数字", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")
                     Case "en"
-                        MsgBox("Input is not numeric", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "Information")
+                        MsgBox("Input is not numeric", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Information")
                     Case Else
-                        MsgBox("輸入資料不是數字", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "提示")
+                        MsgBox("輸入資料不是數字", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")
                 End Select
                 Return False
             End If
@@ -832,13 +832,13 @@ Public Class clsInv
                     If dbHerb.bExNonQuery(clsSQL.updateStock(dr.Item("herb_id").ToString, CStr(dUpdateQty)), True, "", "tcma") = False Then
                         Select Case msLang
                             Case "tc"
-                                MsgBox("儲存失敗", CType(MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgBoxStyle), "錯誤")
+                                MsgBox("儲存失敗", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "錯誤")
                             Case "sc"
-                                MsgBox("储存失败", CType(MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgBoxStyle), "錯誤")
+                                MsgBox("储存失败", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "錯誤")
                             Case "en"
-                                MsgBox("Save Failed", CType(MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgBoxStyle), "Error")
+                                MsgBox("Save Failed", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "Error")
                             Case Else
-                                MsgBox("儲存失敗", CType(MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgBoxStyle), "錯誤")
+                                MsgBox("儲存失敗", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "錯誤")
 
                         End Select
                         Return False
@@ -852,13 +852,13 @@ Public Class clsInv
             Else
                 Select Case msLang
                     Case "tc"
-                        MsgBox("儲存失敗", CType(MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgBoxStyle), "錯誤")
+                        MsgBox("儲存失敗", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "錯誤")
                     Case "sc"
-                        MsgBox("储存失败", CType(MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgBoxStyle), "錯誤")
+                        MsgBox("储存失败", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "錯誤")
                     Case "en"
-                        MsgBox("Save Failed", CType(MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgBoxStyle), "Error")
+                        MsgBox("Save Failed", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "Error")
                     Case Else
-                        MsgBox("儲存失敗", CType(MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgBoxStyle), "錯誤")
+                        MsgBox("儲存失敗", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "錯誤")
 
                 End Select
                 Return False

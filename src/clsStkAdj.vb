@@ -704,7 +704,7 @@ Public Class clsStkAdj
                 Return False
             End If
 
-            If CBool(ptxtID.ReadOnly) Then
+            If ptxtID.ReadOnly Then
                 psStkAdjID = generateStkAdjID()
             Else
                 psStkAdjID = ptxtID.Text.Trim
