@@ -102,7 +102,7 @@ Partial Public Class clsSQL
     End Function
 
     ''' <summary>
-    ''' Adds pdQty (negative to take) to this location's stock of the herb.
+    ''' Adds psQty (negative to take) to this location's stock of the herb.
     ''' </summary>
     Public Function updateStock(ByVal psHerbID As String, ByVal psQty As String) As MySqlCommand
         Return cmd("INSERT INTO current_stock (location_id, herb_id, currentStk_herb_stk) VALUES (@loc, @herb, @qty)" &

@@ -241,7 +241,7 @@ Public Class clsPO
     '/// <param name="pgrd">Data grid view to be refreshed</param>
     '/// <param name="psPOID">Purchase Order ID</param>
     Public Sub refreshPODtl(pgrd As DataGridView, psPOID As String, ByVal psItemEngName As String, Optional piType As Integer = 0)
-        Dim arrAccountColWidth As New ArrayList
+        Dim arrWidth As New ArrayList
 
         Try
             '/// Get the purchase order detail list ///
@@ -255,7 +255,7 @@ Public Class clsPO
 
             '/// Set the column width to another arraylist ///
             '/// This script is used to avoid the value of column width changed since the stock-in detail grid was changed ///
-            arrAccountColWidth = clsInv.arrColWidth(pgrd)
+            arrWidth = clsInv.arrColWidth(pgrd)
 
             '/// Clear the what have been displaying in data grid view ///
             pgrd.DataSource = Nothing
@@ -366,7 +366,7 @@ Public Class clsPO
 
             '/// Reset the column width and visibled as the setting of HWDATA.token ///
             '/// Make sure the column width of account will not be changed if the value of purchase order detail will not be none ///
-            clsInv.setColWidth(arrAccountColWidth, pgrd)
+            clsInv.setColWidth(arrWidth, pgrd)
 
             '/// Refresh the data into grid view ///
             pgrd.DataSource = dbPODtl.DataView

@@ -697,7 +697,7 @@ Public Class clsStkAdj
     ''' <returns>Boolean: True if inserted</returns>
     Function bInsertStkAdj(ByVal ptxtID As TextBox, ByVal psRemark As String, ByVal psStatus As String, _
                            ByVal psStaff_id As String, ByVal psStaff As String, ByVal psStaff_tc As String, ByVal psStaff_sc As String, ByVal psStaff_en As String) As Boolean
-        Dim psStkAdjID As String = ""
+        Dim sID As String = ""
 
         Try
             If bValidation(ptxtID, dbStkAdjHerb.DataView) = False Then
@@ -705,18 +705,18 @@ Public Class clsStkAdj
             End If
 
             If ptxtID.ReadOnly Then
-                psStkAdjID = generateStkAdjID()
+                sID = generateStkAdjID()
             Else
-                psStkAdjID = ptxtID.Text.Trim
+                sID = ptxtID.Text.Trim
             End If
 
             dbStkAdjHerb.beginTransaction(True, "")
-            If dbStkAdjHerb.bExNonQuery(clsSQL.insertStkAdj(psStkAdjID.Replace("'", "''"), psStaff_id.Replace("'", "''"), psStaff.Replace("'", "''"), _
+            If dbStkAdjHerb.bExNonQuery(clsSQL.insertStkAdj(sID.Replace("'", "''"), psStaff_id.Replace("'", "''"), psStaff.Replace("'", "''"), _
                                                             psStaff_tc.Replace("'", "''"), psStaff_sc.Replace("'", "''"), psStaff_en.Replace("'", "''"), _
                                                             psRemark.Replace("'", "''"), psStatus), True, "", "tcma") Then
                 With dbStkAdjHerb.DataTable
                     For Each dr As DataRow In .Rows
-                        If dbStkAdjHerb.bExNonQuery(clsSQL.insertStkAdjDtl(psStkAdjID.Replace("'", "''"), dr, psStaff.Replace("'", "''")), True, "", "tcma") = False Then
+                        If dbStkAdjHerb.bExNonQuery(clsSQL.insertStkAdjDtl(sID.Replace("'", "''"), dr, psStaff.Replace("'", "''")), True, "", "tcma") = False Then
                             Select Case msLang
                                 Case "tc"
                                     MsgBox("儲存失敗", MsgBoxStyle.Critical, "錯誤")
@@ -1059,18 +1059,18 @@ Public Class clsStkAdj
     ''' </summary>
     ''' <returns>String: A New stkAdj_id</returns>
     Private Function generateStkAdjID() As String
-        Dim dbStkAdjt As New clsDB
-        Dim sBarcode As String = ""
+        Dim db As New clsDB
+        Dim sID As String = ""
         Dim Count As Integer = 0
 
         Try
-            sBarcode = dbStkAdjt.sGetPrimaryKey("stkAdj_id", "")
-            While dbStkAdjt.bHasPrimaryKey("stock_adjust", "stkAdj_id", sBarcode) And Count < 50
-                sBarcode = dbStkAdjt.sGetPrimaryKey("stkAdj_id", "")
+            sID = db.sGetPrimaryKey("stkAdj_id", "")
+            While db.bHasPrimaryKey("stock_adjust", "stkAdj_id", sID) And Count < 50
+                sID = db.sGetPrimaryKey("stkAdj_id", "")
                 Count += 1
             End While
 
-            Return sBarcode
+            Return sID
         Catch ex As Exception
             Throw
         End Try

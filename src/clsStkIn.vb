@@ -1,5 +1,5 @@
 Imports System.Data.SqlClient
-Imports System.text
+Imports System.Text
 Imports Microsoft.Win32
 
 Public Class clsStkIn
@@ -1381,10 +1381,10 @@ Public Class clsStkIn
     ''' </summary>
     Private Function bValidation(ByVal ptxtID As TextBox, ByVal pdv As DataView) As Boolean
         Dim clsInv As New clsInv(msLang, miGuard)
-        Dim arr_sTemp As New ArrayList
-        Dim arr_sName As New ArrayList
-        Dim arr_sName_Dtl As New ArrayList
-        Dim m_strTemp As String = ""
+        Dim arr_sNameZero As New ArrayList
+        Dim arr_sNameUnder As New ArrayList
+        Dim arr_sNameOver As New ArrayList
+        Dim sMessage As String = ""
         With clsInv
             Try
                 If Not ptxtID Is Nothing Then
@@ -1434,8 +1434,8 @@ Public Class clsStkIn
                         ' summed per item before comparing with the order. Example: order 10 with
                         ' lines of 4 and 5 sums to 9, and the item is listed as below the order.
                         Dim distinctIDs As New List(Of String) 'For store the ids that are checked
-                        Dim m_dr_temp() As DataRow = Nothing
-                        Dim dblTmepQty As Double = 0
+                        Dim drHerbLines() As DataRow = Nothing
+                        Dim dblHerbQty As Double = 0
 
                         For j As Integer = 0 To pdv.Count - 1
                             If distinctIDs.IndexOf(pdv.Item(j)("herb_id").ToString.Trim) > -1 Then
@@ -1446,73 +1446,73 @@ Public Class clsStkIn
 
                             ' ToTable copies the view, so rows hidden by a view filter are not
                             ' summed.
-                            m_dr_temp = pdv.ToTable.Select("herb_id = '" & pdv.Item(j)("herb_id").ToString.Trim & "'")
-                            dblTmepQty = 0
-                            For Each dr As DataRow In m_dr_temp
-                                dblTmepQty += Convert.ToDouble(dr.Item("stkInDtl_herb_qty"))
+                            drHerbLines = pdv.ToTable.Select("herb_id = '" & pdv.Item(j)("herb_id").ToString.Trim & "'")
+                            dblHerbQty = 0
+                            For Each dr As DataRow In drHerbLines
+                                dblHerbQty += Convert.ToDouble(dr.Item("stkInDtl_herb_qty"))
                             Next
 
                             ' The ordered quantity comes from the first line of the item met in
                             ' the view. An item whose line has no ordered quantity is not
                             ' compared.
-                            If pdv.Item(j)("StkInDtl_po_qty").ToString <> "" AndAlso dblTmepQty > pdv.Item(j)("StkInDtl_po_qty") Then
+                            If pdv.Item(j)("StkInDtl_po_qty").ToString <> "" AndAlso dblHerbQty > pdv.Item(j)("StkInDtl_po_qty") Then
                                 ' The name column follows the language. Example: en with
                                 ' msItemEngName py reads stkInDtl_herb_name_en_py.
-                                arr_sName_Dtl.Add(pdv.Item(j).Item("stkInDtl_herb_name_" & msLang & IIf(msLang.Equals("en"), "_" & msItemEngName, "").ToString))
-                            ElseIf pdv.Item(j)("StkInDtl_po_qty").ToString <> "" AndAlso dblTmepQty < pdv.Item(j)("StkInDtl_po_qty") Then
-                                arr_sName.Add(pdv.Item(j).Item("stkInDtl_herb_name_" & msLang & IIf(msLang.Equals("en"), "_" & msItemEngName, "")).ToString)
+                                arr_sNameOver.Add(pdv.Item(j).Item("stkInDtl_herb_name_" & msLang & IIf(msLang.Equals("en"), "_" & msItemEngName, "").ToString))
+                            ElseIf pdv.Item(j)("StkInDtl_po_qty").ToString <> "" AndAlso dblHerbQty < pdv.Item(j)("StkInDtl_po_qty") Then
+                                arr_sNameUnder.Add(pdv.Item(j).Item("stkInDtl_herb_name_" & msLang & IIf(msLang.Equals("en"), "_" & msItemEngName, "")).ToString)
                             End If
                         Next
 
-                        If arr_sName_Dtl.Count > 0 Or arr_sName.Count > 0 Then
-                            If arr_sName_Dtl.Count > 0 Then
+                        If arr_sNameOver.Count > 0 Or arr_sNameUnder.Count > 0 Then
+                            If arr_sNameOver.Count > 0 Then
 
                                 Select Case msLang
                                     Case "tc"
-                                        m_strTemp = "以下藥物的入庫量大於訂購量," & vbCrLf & "<" & Join(arr_sName_Dtl.ToArray, ", ") & ">"
+                                        sMessage = "以下藥物的入庫量大於訂購量," & vbCrLf & "<" & Join(arr_sNameOver.ToArray, ", ") & ">"
                                     Case "sc"
-                                        m_strTemp = "以下药物的入库量大于订购量," & vbCrLf & "<" & Join(arr_sName_Dtl.ToArray, ", ") & ">"
+                                        sMessage = "以下药物的入库量大于订购量," & vbCrLf & "<" & Join(arr_sNameOver.ToArray, ", ") & ">"
                                     Case "en"
-                                        m_strTemp = "The Received Qty. of following medine is larger than PO. Qty.: " & vbCrLf & "<" & Join(arr_sName_Dtl.ToArray, ", ") & ">"""
+                                        sMessage = "The Received Qty. of following medine is larger than PO. Qty.: " & vbCrLf & "<" & Join(arr_sNameOver.ToArray, ", ") & ">"""
                                     Case Else
-                                        m_strTemp = "以下藥物的入庫量大於訂購量," & vbCrLf & "<" & Join(arr_sName_Dtl.ToArray, ", ") & ">"
+                                        sMessage = "以下藥物的入庫量大於訂購量," & vbCrLf & "<" & Join(arr_sNameOver.ToArray, ", ") & ">"
                                 End Select
 
                             End If
 
 
-                            If arr_sName.Count > 0 Then
+                            If arr_sNameUnder.Count > 0 Then
                                 Select Case msLang
                                     Case "tc"
-                                        m_strTemp += IIf(m_strTemp.Length = 0, "", vbCrLf) & "以下藥物的入庫量小於訂購量," & vbCrLf & "<" & Join(arr_sName.ToArray, ", ") & ">"
+                                        sMessage += IIf(sMessage.Length = 0, "", vbCrLf) & "以下藥物的入庫量小於訂購量," & vbCrLf & "<" & Join(arr_sNameUnder.ToArray, ", ") & ">"
                                     Case "sc"
-                                        m_strTemp += IIf(m_strTemp.Length = 0, "", vbCrLf) & "以下药物的入库量小于订购量," & vbCrLf & "<" & Join(arr_sName.ToArray, ", ") & ">"
+                                        sMessage += IIf(sMessage.Length = 0, "", vbCrLf) & "以下药物的入库量小于订购量," & vbCrLf & "<" & Join(arr_sNameUnder.ToArray, ", ") & ">"
                                     Case "en"
-                                        m_strTemp += IIf(m_strTemp.Length = 0, "", vbCrLf) & "The Received Qty. of following medine is less than PO. Qty.: " & vbCrLf & "<" & Join(arr_sName.ToArray, ", ") & ">"
+                                        sMessage += IIf(sMessage.Length = 0, "", vbCrLf) & "The Received Qty. of following medine is less than PO. Qty.: " & vbCrLf & "<" & Join(arr_sNameUnder.ToArray, ", ") & ">"
                                     Case Else
-                                        m_strTemp += IIf(m_strTemp.Length = 0, "", vbCrLf) & "以下藥物的入庫量小於訂購量," & vbCrLf & "<" & Join(arr_sName.ToArray, ", ") & ">"
+                                        sMessage += IIf(sMessage.Length = 0, "", vbCrLf) & "以下藥物的入庫量小於訂購量," & vbCrLf & "<" & Join(arr_sNameUnder.ToArray, ", ") & ">"
                                 End Select
                             End If
 
-                            Dim sStrTemp As String = ""
-                            Dim m_strTitle As String = ""
+                            Dim sQuestion As String = ""
+                            Dim sTitle As String = ""
                             Select Case msLang
                                 Case "tc"
-                                    sStrTemp = "是否繼續?"
-                                    m_strTitle = "提示"
+                                    sQuestion = "是否繼續?"
+                                    sTitle = "提示"
                                 Case "sc"
-                                    sStrTemp = "是否继续?"
-                                    m_strTitle = "提示"
+                                    sQuestion = "是否继续?"
+                                    sTitle = "提示"
                                 Case "en"
-                                    sStrTemp = "Continue?"
-                                    m_strTitle = "Information"
+                                    sQuestion = "Continue?"
+                                    sTitle = "Information"
                                 Case Else
-                                    sStrTemp = "是否继续?"
-                                    m_strTitle = "提示"
+                                    sQuestion = "是否继续?"
+                                    sTitle = "提示"
                             End Select
 
                             ' Mismatches only warn; answering Yes saves anyway.
-                            If MsgBox(m_strTemp & vbCrLf & sStrTemp, MsgBoxStyle.YesNo + MsgBoxStyle.Critical + MsgBoxStyle.Question, m_strTitle) = MsgBoxResult.No Then Return False
+                            If MsgBox(sMessage & vbCrLf & sQuestion, MsgBoxStyle.YesNo + MsgBoxStyle.Critical + MsgBoxStyle.Question, sTitle) = MsgBoxResult.No Then Return False
                         End If
                     End If
 
@@ -1521,31 +1521,31 @@ Public Class clsStkIn
                             ' Flags lines with no ordered quantity whose received quantity is
                             ' zero. The string-to-number comparison treats "0.0" as equal to 0.
                             If pdv.Item(i)("StkInDtl_po_qty").ToString = "" And pdv.Item(i)("StkInDtl_herb_qty").ToString = 0 Then
-                                arr_sTemp.Add(pdv.Item(i).Item("stkInDtl_herb_name_" & msLang & IIf(msLang.Equals("en"), "_" & msItemEngName, "")).ToString)
+                                arr_sNameZero.Add(pdv.Item(i).Item("stkInDtl_herb_name_" & msLang & IIf(msLang.Equals("en"), "_" & msItemEngName, "")).ToString)
                             End If
                         Next
 
-                        Dim sStrTemp As String = ""
-                        Dim m_strTitle As String = ""
+                        Dim sQuestion As String = ""
+                        Dim sTitle As String = ""
                         Select Case msLang
                             Case "tc"
-                                sStrTemp = "是否繼續?"
-                                m_strTemp = "以下藥物的入庫量是零,"
-                                m_strTitle = "提示"
+                                sQuestion = "是否繼續?"
+                                sMessage = "以下藥物的入庫量是零,"
+                                sTitle = "提示"
                             Case "sc"
-                                sStrTemp = "是否继续?"
-                                m_strTemp = "以下药物的入库量是零,"
-                                m_strTitle = "提示"
+                                sQuestion = "是否继续?"
+                                sMessage = "以下药物的入库量是零,"
+                                sTitle = "提示"
                             Case "en"
-                                sStrTemp = "Closed?"
-                                m_strTemp = "The following item amount is zero,"
-                                m_strTitle = "Information"
+                                sQuestion = "Closed?"
+                                sMessage = "The following item amount is zero,"
+                                sTitle = "Information"
                             Case Else
-                                sStrTemp = "Continue?"
-                                m_strTemp = "以下藥物的入庫量是零,"
-                                m_strTitle = "提示"
+                                sQuestion = "Continue?"
+                                sMessage = "以下藥物的入庫量是零,"
+                                sTitle = "提示"
                         End Select
-                        If arr_sTemp.Count > 0 AndAlso MsgBox(m_strTemp & vbCrLf & "<" + Join(arr_sTemp.ToArray, ", ") + ">" & vbCrLf & sStrTemp, MsgBoxStyle.YesNo + MsgBoxStyle.Critical + MsgBoxStyle.Question, m_strTitle) = MsgBoxResult.No Then Return False
+                        If arr_sNameZero.Count > 0 AndAlso MsgBox(sMessage & vbCrLf & "<" + Join(arr_sNameZero.ToArray, ", ") + ">" & vbCrLf & sQuestion, MsgBoxStyle.YesNo + MsgBoxStyle.Critical + MsgBoxStyle.Question, sTitle) = MsgBoxResult.No Then Return False
                     End If
                 End If
                 Return True
@@ -1594,9 +1594,9 @@ Public Class clsStkIn
                 If Not ht.ContainsKey(dr("herb_id").ToString.Trim) Then
                     dblCost = 0 : dblQty = 0
                     ' Select skips deleted rows, so removed lines do not count toward the average.
-                    For Each m_dr In pdt.Select("herb_id = '" & dr("herb_id").ToString.Trim & "'")
-                        dblCost += m_dr("stkInDtl_sub_cost")
-                        dblQty += m_dr("stkInDtl_confirm_qty")
+                    For Each drLine In pdt.Select("herb_id = '" & dr("herb_id").ToString.Trim & "'")
+                        dblCost += drLine("stkInDtl_sub_cost")
+                        dblQty += drLine("stkInDtl_confirm_qty")
                     Next
                     ' Guards the division; an item with no confirmed quantity gets no entry.
                     If dblQty <> 0 Then
