@@ -479,7 +479,6 @@ Public Class clsInv
             Dim sStatus As String = ""
             ' CChar keeps only the first character of the delimiter setting.
             Dim tmpArray() As String = psKeyWord.Split(CChar(getDynBarValue("delimiter")))
-            Dim drArray() As DataRow = Nothing
             Dim bBarcode As Boolean = False
 
             ' Input is treated as a barcode only when it splits into more than one part.
@@ -936,8 +935,6 @@ Public Class clsInv
                     If piCalMethod = 1 Then
                         Dim iGranule_Minstk As Integer = dtGenSetting.Select("genSet_name = 'inv_autocal_granule_minstk'")(0)("genSet_val")
                         Dim iHerbal_Minstk As Integer = dtGenSetting.Select("genSet_name = 'inv_autocal_herbal_minstk'")(0)("genSet_val")
-                        Dim iGranule_Month As Integer = dtGenSetting.Select("genSet_name = 'inv_autocal_granule_month'")(0)("genSet_val")
-                        Dim iHerbal_Month As Integer = dtGenSetting.Select("genSet_name = 'inv_autocal_herbal_month'")(0)("genSet_val")
                         For Each drSumUsageHistory In dtSumUsageHistory.Rows
                             ' herb_type 0 uses the herbal threshold and any other type uses
                             ' the granule threshold. For example, usage 120 and stock 50 give
@@ -1013,8 +1010,6 @@ Public Class clsInv
             If piCalMethod = 1 Then
                 Dim iGranule_Minstk As Integer = pdtGenSetting.Select("genSet_name = 'inv_autocal_granule_minstk'")(0)("genSet_val")
                 Dim iHerbal_Minstk As Integer = pdtGenSetting.Select("genSet_name = 'inv_autocal_herbal_minstk'")(0)("genSet_val")
-                Dim iGranule_Month As Integer = pdtGenSetting.Select("genSet_name = 'inv_autocal_granule_month'")(0)("genSet_val")
-                Dim iHerbal_Month As Integer = pdtGenSetting.Select("genSet_name = 'inv_autocal_herbal_month'")(0)("genSet_val")
                 For Each drSumUsageHistory In dtSumUsageHistory.Rows
                     dtMinStkList.Rows.Add(drSumUsageHistory("herb_id"), IIf(drSumUsageHistory("herb_type") = 0, iHerbal_Minstk, iGranule_Minstk))
                 Next

@@ -651,10 +651,7 @@ Public Class clsPO
                     ElseIf dbPOHerb.DataTable.Select("herb_id = '" & pdrHerb("herb_id").ToString & "'").Length < piAddLimit Then
                         pdv.AddNew.BeginEdit()
 
-                        Dim iTopupQty As Double = 0
-                        Dim iSafetyQty As Double = 0
                         Dim iTotalAvgQty As Double = 0
-                        Dim sAutoOrderRemark As String = ""
                         ' When the herb has no usage row, the suggestion stays 0 in both
                         ' usage-based modes.
                         If pdtUsage.Select("herb_id = '" & pdrHerb("herb_id").ToString & "'").Length > 0 Then
@@ -918,9 +915,6 @@ Public Class clsPO
                               psStaff_tc As String,
                               psStaff_sc As String,
                               psStaff_en As String) As Boolean
-        '/// Account issue
-        Dim htHerbCost As Collections.Hashtable = Nothing
-        '/// End
         Dim sStaff_id As String = ""
         Dim sStaff_tc As String = ""
         Dim sStaff_sc As String = ""
@@ -1201,8 +1195,6 @@ Public Class clsPO
         ' This local instance hides the class field of the same name for the rest of the function.
         Dim clsInv As New clsInv(msLang, miGuard)
         Dim dv As DataView = pdt.DefaultView
-        Dim dtr() As DataRow = Nothing
-        Dim arrGood As New ArrayList
 
         Try
             ' Passing Nothing, as bUpdatePO does, skips the order ID checks and validates only the
