@@ -1,5 +1,5 @@
 ''' <summary>
-''' The inventory helpers I1-I12, through clsInv as the clinic program calls it.
+''' The inventory helpers, through clsInv as the clinic program calls it.
 ''' </summary>
 Public Class clsInvTests
     Inherits LoggedTest
@@ -18,7 +18,7 @@ Public Class clsInvTests
     End Function
 
     <Fact>
-    Public Sub I1_RefreshHerbShowsHerbsWithThisLocationsStock_AndReloadTakesLastMonthsCost()
+    Public Sub RefreshHerbShowsHerbsWithThisLocationsStock_AndReloadTakesLastMonthsCost()
         Dim grd As New DataGridView
         Dim inv As New clsInv("en", 0)
         inv.refreshHerb(grd, "lt")
@@ -36,7 +36,7 @@ Public Class clsInvTests
     End Sub
 
     <Fact>
-    Public Sub I2_FindAHerbByKeywordBrandAndBarcode()
+    Public Sub FindAHerbByKeywordBrandAndBarcode()
         Dim inv As clsInv = Loaded()
         Dim dv As New DataView(inv.HerbTable)
         Assert.Equal(0, inv.filterHerb("黃", "農本方", dv, Barcodes()))
@@ -77,7 +77,7 @@ Public Class clsInvTests
     End Sub
 
     <Fact>
-    Public Sub I3_ChoiceListsComeWithAll()
+    Public Sub ChoiceListsComeWithAll()
         Dim inv As New clsInv("en", 0)
         Dim cmb As New ComboBox
         inv.refreshLocation(cmb)
@@ -99,7 +99,7 @@ Public Class clsInvTests
     End Sub
 
     <Fact>
-    Public Sub I4_SelectDateAndStatusFiltersByMonthStatusAndLocation()
+    Public Sub SelectDateAndStatusFiltersByMonthStatusAndLocation()
         Dim dt As New DataTable
         dt.Columns.Add("po_dt", GetType(Date))
         dt.Columns.Add("invStatus_id", GetType(Integer))
@@ -118,7 +118,7 @@ Public Class clsInvTests
     End Sub
 
     <Fact>
-    Public Sub I5_I6_ProgressLockAndFreeID()
+    Public Sub ProgressLockAndFreeID()
         Exec("INSERT INTO purchase_order (po_id, po_dt, location_id) VALUES ('P''1', NOW(), 1)")
         Dim inv As New clsInv("tc", 0)
         Assert.True(inv.bNotProgress("po", "P'1"))
@@ -132,7 +132,7 @@ Public Class clsInvTests
     End Sub
 
     <Fact>
-    Public Sub I7_NumberEntryChecks_RefusalShowsItsMessage()
+    Public Sub NumberEntryChecks_RefusalShowsItsMessage()
         Dim inv As New clsInv("en", 0)
         Using boxes As New MsgBoxes
             Assert.True(inv.bInvalidNumber("2.5"))
@@ -156,7 +156,7 @@ Public Class clsInvTests
     End Function
 
     <Fact>
-    Public Sub I8_UpdateStock_StockInAddsQtyTimesWeight_AdjustmentAddsQty_ShiftTakesQtyTimesWeight()
+    Public Sub UpdateStock_StockInAddsQtyTimesWeight_AdjustmentAddsQty_ShiftTakesQtyTimesWeight()
         Dim inv As clsInv = Loaded()
         Assert.True(inv.bUpdateStock(Lines("stkInDtl_confirm_qty", {"H001", 3}, {"H002", 1}), "stkInDtl_confirm_qty"))
         Assert.Equal(1550D, Stock("H001"))
@@ -191,7 +191,7 @@ Public Class clsInvTests
     End Sub
 
     <Fact>
-    Public Sub I9_LowStockFromMinimumAndFromDispensing()
+    Public Sub LowStockFromMinimumAndFromDispensing()
         Dim inv As New clsInv("tc", 0)
         Assert.Equal({"H001"}, inv.dvLackStkList().Cast(Of DataRowView).Select(Function(r) CStr(r("herb_id"))).ToArray())
 
@@ -232,7 +232,7 @@ Public Class clsInvTests
     End Sub
 
     <Fact>
-    Public Sub I10_AMonthsHerbCost()
+    Public Sub AMonthsHerbCost()
         Exec("INSERT INTO herb_cost VALUES ('H001', 2026, 5, 8.8), ('H002', 2026, 5, 3.3), ('H001', 2026, 6, 9.9)")
         Dim db As DLL_Connection.clsDB = New clsInv("tc", 0).fetchHerbCost("2026", "5")
         Assert.Equal(2, db.DataTable.Rows.Count)
@@ -240,7 +240,7 @@ Public Class clsInvTests
     End Sub
 
     <Fact>
-    Public Sub I11_ItemRatioAndWeightCheck()
+    Public Sub ItemRatioAndWeightCheck()
         Dim inv As New clsInv("tc", 0)
         Assert.True(inv.checkItemWeight("500", "H001"))
         Assert.False(inv.checkItemWeight("100", "H001"))
@@ -249,7 +249,7 @@ Public Class clsInvTests
     End Sub
 
     <Fact>
-    Public Sub I12_ColumnWidthsKeptAcrossARefresh()
+    Public Sub ColumnWidthsKeptAcrossARefresh()
         Dim inv As New clsInv("tc", 0)
         Dim grd As New DataGridView
         inv.refreshHerb(grd, "py")

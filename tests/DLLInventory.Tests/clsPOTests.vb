@@ -1,5 +1,5 @@
 ''' <summary>
-''' The purchase-order jobs P1-P6, through clsPO as the clinic program calls it.
+''' The purchase-order jobs, through clsPO as the clinic program calls it.
 ''' </summary>
 Public Class clsPOTests
     Inherits LoggedTest
@@ -60,7 +60,7 @@ Public Class clsPOTests
     End Function
 
     <Fact>
-    Public Sub P1_ListFilterSelectAndInfo_AndTheAdminToolLayout()
+    Public Sub ListFilterSelectAndInfo_AndTheAdminToolLayout()
         SavedPO("P'1")
         SavedPO("P2", 3)
         Dim po As New clsPO("en", 0)
@@ -96,7 +96,7 @@ Public Class clsPOTests
     End Sub
 
     <Fact>
-    Public Sub P2_DetailViewShowsTheLinesOrNoneWithoutAnID()
+    Public Sub DetailViewShowsTheLinesOrNoneWithoutAnID()
         SavedPO("P'1")
         Dim po As New clsPO("tc", 0)
         Dim grd As New DataGridView
@@ -115,7 +115,7 @@ Public Class clsPOTests
     End Sub
 
     <Fact>
-    Public Sub P3_EditLines_SuggestsFromStockLevels_RefusesASecondBrandADuplicateAndNoHerb()
+    Public Sub EditLines_SuggestsFromStockLevels_RefusesASecondBrandADuplicateAndNoHerb()
         Dim dv As DataView = Nothing
         Dim grd As New DataGridView
         Dim po As clsPO = Opened(dv, "", False, grd)
@@ -197,7 +197,7 @@ Public Class clsPOTests
     End Sub
 
     <Fact>
-    Public Sub P4_SaveNew_WithAGeneratedOrATypedID()
+    Public Sub SaveNew_WithAGeneratedOrATypedID()
         Dim dv As DataView = Nothing
         Dim po As clsPO = Opened(dv)
         Add(po, dv, "H001")
@@ -247,7 +247,7 @@ Public Class clsPOTests
     End Sub
 
     <Fact>
-    Public Sub P5_VoidSetsStatus9AndReloadsTheList()
+    Public Sub VoidSetsStatus9AndReloadsTheList()
         SavedPO("P'1")
         Dim po As New clsPO("en", 0)
         Dim grd As New DataGridView
@@ -262,7 +262,7 @@ Public Class clsPOTests
     End Sub
 
     <Fact>
-    Public Sub P6_TheConfirmedLinesBecomeAStockInOfTheOrder()
+    Public Sub TheConfirmedLinesBecomeAStockInOfTheOrder()
         SavedPO("P'1", 3)
         Dim dv As DataView = Nothing
         Dim po As clsPO = Opened(dv, "P'1", True)

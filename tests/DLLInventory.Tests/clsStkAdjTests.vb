@@ -1,5 +1,5 @@
 ''' <summary>
-''' Stock adjustments A1-A5, through clsStkAdj as the clinic program calls it.
+''' Stock adjustments, through clsStkAdj as the clinic program calls it.
 ''' </summary>
 Public Class clsStkAdjTests
     Inherits LoggedTest
@@ -47,7 +47,7 @@ Public Class clsStkAdjTests
     End Function
 
     <Fact>
-    Public Sub A1_ListFilterSelectAndInfo()
+    Public Sub ListFilterSelectAndInfo()
         SavedAdj()
         Dim adj As New clsStkAdj("en", 0)
         Dim grd As New DataGridView
@@ -76,7 +76,7 @@ Public Class clsStkAdjTests
     End Sub
 
     <Fact>
-    Public Sub A2_DetailViewShowsTheLines()
+    Public Sub DetailViewShowsTheLines()
         SavedAdj()
         Dim adj As New clsStkAdj("en", 0)
         Dim grd As New DataGridView
@@ -90,7 +90,7 @@ Public Class clsStkAdjTests
     End Sub
 
     <Fact>
-    Public Sub A3_EditLines_AddTakesStockAndUnits_RemoveDrops()
+    Public Sub EditLines_AddTakesStockAndUnits_RemoveDrops()
         SavedAdj()
         Dim dv As DataView = Nothing
         Dim adj As clsStkAdj = Opened(dv, "A'1")
@@ -111,7 +111,7 @@ Public Class clsStkAdjTests
     End Sub
 
     <Fact>
-    Public Sub A4_InsertThenConfirm_TheConfirmedQtyReachesStock()
+    Public Sub InsertThenConfirm_TheConfirmedQtyReachesStock()
         Dim dv As DataView = Nothing
         Dim adj As clsStkAdj = Opened(dv)
         adj.addHerb(mInv.drSelectHerb("H001"), dv)
@@ -141,7 +141,7 @@ Public Class clsStkAdjTests
     End Sub
 
     <Fact>
-    Public Sub A5_VoidAnAdjustment()
+    Public Sub VoidAnAdjustment()
         SavedAdj()
         Dim grd As New DataGridView
         Dim adj As New clsStkAdj("tc", 0)

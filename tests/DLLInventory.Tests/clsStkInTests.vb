@@ -1,5 +1,5 @@
 ''' <summary>
-''' The stock-in jobs S1-S6, through clsStkIn as the clinic program calls it.
+''' The stock-in jobs, through clsStkIn as the clinic program calls it.
 ''' </summary>
 Public Class clsStkInTests
     Inherits LoggedTest
@@ -69,7 +69,7 @@ Public Class clsStkInTests
     End Function
 
     <Fact>
-    Public Sub S1_ListFilterAndInfo_ShowOrderAndShiftOrigins()
+    Public Sub ListFilterAndInfo_ShowOrderAndShiftOrigins()
         Dim po As String = Made("PO1", False, 10)
         Dim shift As String = Made("T1", True, 4)
 
@@ -99,7 +99,7 @@ Public Class clsStkInTests
     End Sub
 
     <Fact>
-    Public Sub S2_DetailViewShowsTheLinesAndNamesTheOrderedColumnByOrigin()
+    Public Sub DetailViewShowsTheLinesAndNamesTheOrderedColumnByOrigin()
         Dim grd As New DataGridView
         Dim si As New clsStkIn("tc", 0, "py")
         si.refreshStkInDtl(grd, Made("PO1", False, 10, 6), "py")
@@ -115,7 +115,7 @@ Public Class clsStkInTests
     End Sub
 
     <Fact>
-    Public Sub S3_EditLines_ScansMergeBySameBatchAndExpiry_HandEntryIntoTheLineWithoutBatch()
+    Public Sub EditLines_ScansMergeBySameBatchAndExpiry_HandEntryIntoTheLineWithoutBatch()
         Dim si As New clsStkIn("tc", 0, "py")
         Dim grd As New DataGridView
         si.fetchStkInDtl("", grd, "py")
@@ -145,7 +145,7 @@ Public Class clsStkInTests
     End Sub
 
     <Fact>
-    Public Sub S4_SaveNewThenEditThenConfirm_WritesLinesAndTheAverageCost()
+    Public Sub SaveNewThenEditThenConfirm_WritesLinesAndTheAverageCost()
         Dim si As New clsStkIn("tc", 0, "py")
         si.refreshStkIn(New DataGridView)
         si.fetchStkInDtl("", New DataGridView, "py")
@@ -194,7 +194,7 @@ Public Class clsStkInTests
     End Sub
 
     <Fact>
-    Public Sub S5_VoidSetsStatus9AndReloadsTheList()
+    Public Sub VoidSetsStatus9AndReloadsTheList()
         Dim id As String = Made("PO1", False, 10)
         Dim si As New clsStkIn("en", 0, "py")
         Dim grd As New DataGridView
@@ -208,7 +208,7 @@ Public Class clsStkInTests
     End Sub
 
     <Fact>
-    Public Sub S6_MarkTheOrderReceived()
+    Public Sub MarkTheOrderReceived()
         Exec("INSERT INTO purchase_order (po_id, po_dt, invStatus_id, location_id) VALUES ('P''1', NOW(), 3, 1), ('P2', NOW(), 3, 1)")
         Dim si As New clsStkIn("tc", 0, "py")
         Assert.True(si.bUpdatePOStatus("P'1", "staff"))

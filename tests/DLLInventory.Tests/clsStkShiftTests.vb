@@ -1,5 +1,5 @@
 ''' <summary>
-''' Stock shifts T1-T6, through clsStkShift as the clinic program calls it: this clinic is location
+''' Stock shifts, through clsStkShift as the clinic program calls it: this clinic is location
 ''' 1, the shifts go to location 2 (分店).
 ''' </summary>
 Public Class clsStkShiftTests
@@ -66,7 +66,7 @@ Public Class clsStkShiftTests
     End Function
 
     <Fact>
-    Public Sub T1_ListDestinationsFilterSelectAndInfo()
+    Public Sub ListDestinationsFilterSelectAndInfo()
         Saved()
         Dim sh As New clsStkShift("en", 0)
         Dim grd As New DataGridView
@@ -93,7 +93,7 @@ Public Class clsStkShiftTests
     End Sub
 
     <Fact>
-    Public Sub T2_DetailViewShowsTheSavedLines()
+    Public Sub DetailViewShowsTheSavedLines()
         Dim id As String = Saved()
         Exec("UPDATE current_stock SET currentStk_herb_stk = 0")
         Dim sh As New clsStkShift("en", 0)
@@ -116,7 +116,7 @@ Public Class clsStkShiftTests
     End Sub
 
     <Fact>
-    Public Sub T3_EditLines_ScanHandEntryAndRemove()
+    Public Sub EditLines_ScanHandEntryAndRemove()
         Dim dv As DataView = Nothing
         Dim grd As New DataGridView
         Dim sh As clsStkShift = Opened(dv, pgrd:=grd)
@@ -140,7 +140,7 @@ Public Class clsStkShiftTests
     End Sub
 
     <Fact>
-    Public Sub T4_SaveNewThenEditThenConfirm()
+    Public Sub SaveNewThenEditThenConfirm()
         Dim id As String = Saved()
         Assert.Equal("H001:B1:3.00:3.00:6.50 H001::1.00:1.00:6.50", Lines(id))
         Assert.Equal("1|2|分店|S1|陈大文|月結|2", Scalar("SELECT CONCAT_WS('|', location_id, stkShift_location_id, stkShift_location_name, stkShift_staff_id," &
@@ -177,7 +177,7 @@ Public Class clsStkShiftTests
     End Sub
 
     <Fact>
-    Public Sub T5_VoidSetsStatus9AndReloadsTheList()
+    Public Sub VoidSetsStatus9AndReloadsTheList()
         Dim id As String = Saved()
         Dim sh As New clsStkShift("en", 0)
         Dim grd As New DataGridView
@@ -192,7 +192,7 @@ Public Class clsStkShiftTests
     End Sub
 
     <Fact>
-    Public Sub T6_TheConfirmedShiftMakesTheDestinationsStockIn()
+    Public Sub TheConfirmedShiftMakesTheDestinationsStockIn()
         Dim id As String = Saved()
         Dim dv As DataView = Nothing
         Dim sh As clsStkShift = Opened(dv, id, True)

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The stock take K1-K7, through clsStkTake as the clinic program calls it, and its rules.
+''' The stock take, through clsStkTake as the clinic program calls it, and its rules.
 ''' </summary>
 Public Class clsStkTakeTests
     Inherits LoggedTest
@@ -74,7 +74,7 @@ Public Class clsStkTakeTests
     End Function
 
     <Fact>
-    Public Sub K1_ListSelectFilterAndInfo()
+    Public Sub ListSelectFilterAndInfo()
         Exec("INSERT INTO stock_take (stkTake_id, stkTake_dt, invStatus_id, location_id, stkTake_remark) VALUES" &
              " ('ST1', '2026-05-01', 2, 1, 'first'), ('ST2', '2026-05-02', 8, 1, ''), ('OTHER', '2026-05-03', 2, 2, '')")
         Dim tk As New clsStkTake("en", 0, "py")
@@ -98,7 +98,7 @@ Public Class clsStkTakeTests
     End Sub
 
     <Fact>
-    Public Sub K2_DetailViewShowsTheSavedLines()
+    Public Sub DetailViewShowsTheSavedLines()
         Saved()
         Dim tk As New clsStkTake("tc", 0, "py")
         Dim grd As DataGridView = Grid()
@@ -111,7 +111,7 @@ Public Class clsStkTakeTests
     End Sub
 
     <Fact>
-    Public Sub K3_NewSheetImportSavedSheetAndConfirmMode()
+    Public Sub NewSheetImportSavedSheetAndConfirmMode()
         Dim grd As DataGridView = Grid()
         Dim tk As clsStkTake = Sheet(grd)
         Assert.Equal(40, grd.Columns.Count)
@@ -151,7 +151,7 @@ Public Class clsStkTakeTests
     End Sub
 
     <Fact>
-    Public Sub K4_ChoiceListsFiltersSortPagerAndChecks()
+    Public Sub ChoiceListsFiltersSortPagerAndChecks()
         For i As Integer = 10 To 31
             AddHerb("P0" & i, "藥" & i, "農本方", i)
         Next
@@ -213,7 +213,7 @@ Public Class clsStkTakeTests
     End Sub
 
     <Fact>
-    Public Sub K5_SaveANewSheet_ThenUpdateIt()
+    Public Sub SaveANewSheet_ThenUpdateIt()
         Dim grd As DataGridView = Grid()
         Dim tk As clsStkTake = Sheet(grd)
         tk.fetchStkTakeDtl("", grd, "py", Excel({"H001", "47.5"}))
@@ -255,7 +255,7 @@ Public Class clsStkTakeTests
     End Sub
 
     <Fact>
-    Public Sub K6_VoidAStockTake()
+    Public Sub VoidAStockTake()
         Dim tk As clsStkTake = Saved()
         Dim grd As DataGridView = Grid()
         tk.refreshStkTake(grd)
@@ -268,7 +268,7 @@ Public Class clsStkTakeTests
     End Sub
 
     <Fact>
-    Public Sub K7_ConfirmedVariancesPostedToThisLocationsStock()
+    Public Sub ConfirmedVariancesPostedToThisLocationsStock()
         Saved()
         Exec("UPDATE current_stock SET currentStk_herb_stk = 78 WHERE herb_id = 'H002' AND location_id = 1") ' 2 dispensed after the count
         Dim grd As DataGridView = Grid()
