@@ -478,15 +478,15 @@ Public Class clsInv
             Dim sExpression As String = ""
             Dim sStatus As String = ""
             ' CChar keeps only the first character of the delimiter setting.
-            Dim tmpArray() As String = psKeyWord.Split(CChar(getDynBarValue("delimiter")))
+            Dim sParts() As String = psKeyWord.Split(CChar(getDynBarValue("delimiter")))
             Dim bBarcode As Boolean = False
 
             ' Input is treated as a barcode only when it splits into more than one part.
             ' "item_id" is a zero-based part index. For example, with delimiter ",", length 3
             ' and item_id 1, "a, B12 ,c" becomes "B12".
-            If tmpArray.Length > 1 Then
-                If tmpArray.Length = CDbl(getDynBarValue("length")) Then
-                    psKeyWord = tmpArray(CInt(getDynBarValue("item_id"))).Trim()
+            If sParts.Length > 1 Then
+                If sParts.Length = CDbl(getDynBarValue("length")) Then
+                    psKeyWord = sParts(CInt(getDynBarValue("item_id"))).Trim()
                     bBarcode = True
 
                 Else
@@ -556,11 +556,11 @@ Public Class clsInv
     Public Function bHerbExist(ByVal psKeyWord As String) As String
         Try
 
-            Dim tmpArray() As String = psKeyWord.Split(",")
+            Dim sParts() As String = psKeyWord.Split(",")
 
-            If tmpArray.Length > 1 Then
-                If tmpArray.Length = 8 Then
-                    psKeyWord = tmpArray(0).Trim()
+            If sParts.Length > 1 Then
+                If sParts.Length = 8 Then
+                    psKeyWord = sParts(0).Trim()
                 Else
                     Select Case msLang
                         Case "tc"

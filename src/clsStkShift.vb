@@ -1334,7 +1334,6 @@ Public Class clsStkShift
     ''' False.
     ''' </summary>
     Public Function bInsertStkShift(ByVal ptxtID As TextBox, ByVal psRemark As String, ByVal psStatus As String, ByVal psStaff_id As String, ByVal psStaff As String, ByVal psStaff_tc As String, ByVal psStaff_sc As String, ByVal psStaff_en As String) As Boolean
-        Dim dtSource As DataTable
         Dim drSource As DataRow
 
         Dim sID As String = ""
@@ -1357,10 +1356,8 @@ Public Class clsStkShift
             dbStkShiftHerb.beginTransaction(True, "")
 
             If dbStkShiftHerb.bExNonQuery(clsSQL.insertStkShift(sID.Replace("'", "''"), psStaff_id.Replace("'", "''"), psStaff.Replace("'", "''"), psStaff_tc.Replace("'", "''"), psStaff_sc.Replace("'", "''"), psStaff_en.Replace("'", "''"), sLocation.Replace("'", "''"), sLocationID.Replace("'", "''"), psRemark.Replace("'", "''"), psStatus.Replace("'", "''")), True, "", "tcma") Then
-                dtSource = dbStkShiftHerb.DataTable
-
                 ' Every row of the working line table is inserted, whatever its RowState.
-                For Each drSource In dtSource.Rows
+                For Each drSource In dbStkShiftHerb.DataTable.Rows
                     If Not dbStkShiftHerb.bExNonQuery(clsSQL.insertStkShiftDtl(sID.Replace("'", "''"), drSource, psStaff.Replace("'", "''")), True, "", "tcma") Then
 
                         Select Case msLang
@@ -1376,8 +1373,6 @@ Public Class clsStkShift
                         Return False
                     End If
                 Next
-
-                dtSource = Nothing
             Else
                 Select Case msLang
                     Case "tc"
@@ -1426,7 +1421,7 @@ Public Class clsStkShift
         Dim sStaff_tc As String = ""
         Dim sStaff_sc As String = ""
         Dim sStaff_en As String = ""
-        Dim sStaff As String = ""
+        Dim sStaffDt As String = ""
 
         Try
             ' A Nothing text box makes bValidation skip the ID checks, since an update keeps its
@@ -1455,21 +1450,21 @@ Public Class clsStkShift
             'If Not confirmed, get user who modified
             If psStatus = "8" AndAlso dbStkShift.DataTable.Select("stkShift_id =  '" & psStkShiftID.Replace("'", "''") & "'").Length > 0 Then
                 ' The update confirms the transfer (status 8). The creator's ID and names are
-                ' taken from the stored transfer, so confirming keeps the original creator. sStaff
-                ' here carries the stored transfer date in yyyy/MM/dd HH:mm:ss form, not a name.
+                ' taken from the stored transfer, so confirming keeps the original creator. sStaffDt
+                ' here carries the stored transfer date in yyyy/MM/dd HH:mm:ss form.
                 sStaff_id = dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID.Replace("'", "''") & "'")(0).Item("stkShift_staff_id").ToString.Trim
                 sStaff_tc = dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID.Replace("'", "''") & "'")(0).Item("stkShift_staff_name_tc").ToString.Trim
                 sStaff_sc = dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID.Replace("'", "''") & "'")(0).Item("stkShift_staff_name_sc").ToString.Trim
                 sStaff_en = dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID.Replace("'", "''") & "'")(0).Item("stkShift_staff_name_en").ToString.Trim
-                sStaff = CDate(dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID.Replace("'", "''") & "'")(0).Item("stkShift_dt")).ToString("yyyy/MM/dd HH:mm:ss")
+                sStaffDt = CDate(dbStkShift.DataTable.Select("stkShift_id = '" & psStkShiftID.Replace("'", "''") & "'")(0).Item("stkShift_dt")).ToString("yyyy/MM/dd HH:mm:ss")
             Else
                 ' For any status other than 8, or a transfer missing from the list, the caller
-                ' becomes the recorded staff and sStaff stays empty.
+                ' becomes the recorded staff and sStaffDt stays empty.
                 sStaff_id = psStaff_id
                 sStaff_tc = psStaff_tc
                 sStaff_sc = psStaff_sc
                 sStaff_en = psStaff_en
-                sStaff = ""
+                sStaffDt = ""
             End If
 
             dbStkShiftHerb.beginTransaction(True, "")
@@ -1477,7 +1472,7 @@ Public Class clsStkShift
             ' The caller's tc, sc and en names are passed alongside the sStaff_ values. On
             ' confirmation, both the kept creator and the confirming user therefore reach
             ' updateStkShift.
-            If dbStkShiftHerb.bExNonQuery(clsSQL.updateStkShift(psStkShiftID.Replace("'", "''"), sStaff_id.Replace("'", "''"), psStaff.Replace("'", "''"), sStaff_tc.Replace("'", "''"), sStaff_sc.Replace("'", "''"), sStaff_en.Replace("'", "''"), psStaff_tc.Replace("'", "''"), psStaff_sc.Replace("'", "''"), psStaff_en.Replace("'", "''"), sStaff.Replace("'", "''"), sLocation.Replace("'", "''"), sLocationID.Replace("'", "''"), psRemark.Replace("'", "''"), psStatus.Replace("'", "''")), True, "", "tcma") Then
+            If dbStkShiftHerb.bExNonQuery(clsSQL.updateStkShift(psStkShiftID.Replace("'", "''"), sStaff_id.Replace("'", "''"), psStaff.Replace("'", "''"), sStaff_tc.Replace("'", "''"), sStaff_sc.Replace("'", "''"), sStaff_en.Replace("'", "''"), psStaff_tc.Replace("'", "''"), psStaff_sc.Replace("'", "''"), psStaff_en.Replace("'", "''"), sStaffDt.Replace("'", "''"), sLocation.Replace("'", "''"), sLocationID.Replace("'", "''"), psRemark.Replace("'", "''"), psStatus.Replace("'", "''")), True, "", "tcma") Then
                 For Each drSource In dbStkShiftHerb.DataTable.Rows
                     ' Each line is written according to its RowState: new lines are inserted,
                     ' edited lines are updated and removed lines are deleted. All of this happens
@@ -1646,7 +1641,7 @@ Public Class clsStkShift
     Public Sub bInsertStkIn(ByVal psStaff_id As String, ByVal psStaff As String, ByVal psLocationName As String)
         Dim clsStkIn As New clsStkIn(msLang, miGuard, "lt", False, "0.0\0")
         Dim dv As DataView = Nothing
-        Dim txtHerbNo As TextBox = New TextBox
+        Dim txtID As TextBox = New TextBox
         Try
             Dim sID As String = ""
             clsStkIn.POInsertMode = True
@@ -1706,7 +1701,7 @@ Public Class clsStkShift
                     End With
                 Next
 
-                txtHerbNo.ReadOnly = True
+                txtID.ReadOnly = True
 
                 Dim sStaff_tc As String = ""
                 Dim sStaff_sc As String = ""
@@ -1721,7 +1716,7 @@ Public Class clsStkShift
                 ' The stock-in is keyed by the StkShiftID property, not by sID, so both must name
                 ' the same transfer for the creator names to belong to it. A failure only shows a
                 ' message; nothing is returned to the caller.
-                If Not clsStkIn.bInsertStkIn(txtHerbNo, sStkShiftID, "", "2", psStaff_id, psStaff, sStaff_tc, sStaff_sc, sStaff_en, True, psLocationName, sLocationID) Then
+                If Not clsStkIn.bInsertStkIn(txtID, sStkShiftID, "", "2", psStaff_id, psStaff, sStaff_tc, sStaff_sc, sStaff_en, True, psLocationName, sLocationID) Then
 
                     Select Case msLang
                         Case "tc"
